@@ -28,6 +28,43 @@ Partial Public Class LanmeVan
 
     End Function
 
+    ''' <summary>
+    ''' Starts one thread per export scale. Each thread waits for the scale's registers while
+    ''' exportContinuous is set and stores every one in DalbebexSale.
+    ''' </summary>
+    Private Sub StartExport()
+        Dim ExportScales() As DalbebexScale = GetScales(ds.Tables("ExportScales"))
+        ReDim oExportScaleThread(ExportScales.Length - 1)
+        For wIndex As Integer = 0 To ExportScales.Length - 1
+            Dim oScale As DalbebexScale = ExportScales(wIndex)
+            oExportScaleThread(wIndex) = New Thread(Sub() ExportScale(oScale))
+            oExportScaleThread(wIndex).IsBackground = True
+            oExportScaleThread(wIndex).Start()
+        Next
+    End Sub
+
+    Private Sub ExportScale(ByVal oScale As DalbebexScale)
+        Dim serverHandle As Integer = 0
+        Dim register(129) As Byte
+        While exportContinuous
+            Try
+                If ReadRegister(serverHandle, register, oScale.IpAddress, oScale.txPort, PcIp, oScale.rxPort, TIMEOUT, pathLogs) > 0 Then
+                    Using Con As New SqlConnection(ConStr)
+                        Dim Cmd As New SqlCommand("INSERT INTO DalbebexSale (TotalBytes, ScaleNo) VALUES (@TotalBytes, @ScaleNo)", Con)
+                        Cmd.Parameters.AddWithValue("@TotalBytes", ConvertByteArrayToString(register).TrimEnd(ChrW(0)))
+                        Cmd.Parameters.AddWithValue("@ScaleNo", oScale.masterAddress)
+                        Con.Open()
+                        Cmd.ExecuteNonQuery()
+                    End Using
+                    Array.Clear(register, 0, register.Length)
+                End If
+            Catch ex As Exception
+                ' A failed read or insert is tried again after a pause.
+                Sleep(1000)
+            End Try
+        End While
+    End Sub
+
     Private Sub CloseThreads()
 
         On Error Resume Next

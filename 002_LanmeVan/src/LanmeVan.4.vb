@@ -327,6 +327,7 @@ Partial Public Class LanmeVan
     End Sub
 
     Protected Overrides Sub OnStop()
+        exportContinuous = False
         CloseThreads()
     End Sub
 

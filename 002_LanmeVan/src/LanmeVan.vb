@@ -442,4 +442,37 @@ ByVal pathLogs As String) As Integer
         End Try
     End Function
 
+    ''' <summary>
+    ''' Builds three text records per row of the Items table: AT1 holds Txt01 to Txt04, AT2 Txt05
+    ''' to Txt08 and AT3 Txt09 and Txt10, each after the 6-character code. Every text is padded
+    ''' with spaces to its column width, 20 or 36 for Txt08.
+    ''' </summary>
+    Private Function GetRegister2() As DalbebexRegister()
+        Dim names As New ArrayList
+        Dim Code As String = String.Empty
+        Dim Texts(9) As String
+        For Each dr As DataRow In ds.Tables("Items").Rows
+            Code = Mid("000000", 1, 6 - Len(dr("Code").ToString())) & dr("Code").ToString()
+            For wIndex As Integer = 0 To 9
+                Texts(wIndex) = WriteInput(Mid(Convert.ToString(dr("Txt" & (wIndex + 1).ToString("00"))) & Space(36), 1, If(wIndex = 7, 36, 20)))
+            Next
+            names.Add(New DalbebexRegister("AT1" & Code & Texts(0) & Texts(1) & Texts(2) & Texts(3), 0))
+            names.Add(New DalbebexRegister("AT2" & Code & Texts(4) & Texts(5) & Texts(6) & Texts(7), 0))
+            names.Add(New DalbebexRegister("AT3" & Code & Texts(8) & Texts(9), 0))
+        Next
+        Return names.ToArray(GetType(DalbebexRegister))
+    End Function
+
+    ''' <summary>
+    ''' Builds one record per row of the Sections table: "AGS", the ID padded to 4 digits and the
+    ''' description padded with spaces to 20 characters.
+    ''' </summary>
+    Private Function GetSection() As DalbebexRegister()
+        Dim names As New ArrayList
+        For Each dr As DataRow In ds.Tables("Sections").Rows
+            names.Add(New DalbebexRegister("AGS" & Mid("0000", 1, 4 - Len(dr("ID").ToString())) & dr("ID").ToString() & WriteInput(Mid(Convert.ToString(dr("Desc")) & Space(20), 1, 20)), 0))
+        Next
+        Return names.ToArray(GetType(DalbebexRegister))
+    End Function
+
 End Class
