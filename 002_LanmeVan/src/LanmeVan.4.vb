@@ -242,9 +242,9 @@ Partial Public Class LanmeVan
         ' Licenced.bin leaves Licenced as Nothing, so ISLicenced ends up False.
         On Error Resume Next
         Dim A As Assembly = Assembly.GetExecutingAssembly
-        ' The path keeps its trailing backslash. OnTimer2 relies on this when it appends
-        ' "trans_text.json" directly.
-        myAssemblyPath = A.Location.Substring(0, InStrRev(A.Location, "\"))
+        ' The path keeps its trailing directory separator. OnTimer2 relies on this when it
+        ' appends "trans_text.json" directly.
+        myAssemblyPath = A.Location.Substring(0, InStrRev(A.Location, Path.DirectorySeparatorChar))
         driverexe = "dbsapidemo.exe"
         ' The whole content of Server.ini is used as the connection string.
         ConStr = My.Computer.FileSystem.ReadAllText(myAssemblyPath + "\Server.ini")
@@ -258,8 +258,9 @@ Partial Public Class LanmeVan
         Dim objLogDiskEnum As ManagementObjectCollection.ManagementObjectEnumerator = objLogDiskColl.GetEnumerator
         Dim objManagementObject As ManagementObject
         Dim Serial As String = String.Empty
-        ' If several disks matched, the last serial read would win.
-        While objLogDiskEnum.MoveNext()
+        ' If several disks matched, the last serial read would win. Where WMI fails there is no
+        ' enumerator, and the serial stays empty.
+        While objLogDiskEnum IsNot Nothing AndAlso objLogDiskEnum.MoveNext()
             objManagementObject = CType(objLogDiskEnum.Current, ManagementObject)
             Serial = objManagementObject("VolumeSerialNumber").ToString
         End While
