@@ -1,7 +1,13 @@
 #!/usr/bin/env bash
-# Builds everything and runs every test (the README's test command).
+# Builds everything and runs every test (the README's test command), with the SQL Server
+# stand-in on 127.0.0.1,1433 over a new database.
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 dotnet build LanmeVan.sln
+work=$(mktemp -d)
+dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll "$work/test.db" > "$work/sql.log" 2>&1 &
+sql=$!
+trap 'kill $sql; rm -rf "$work"' EXIT
+for i in $(seq 100); do (echo > /dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.2; done
 dotnet test LanmeVan.sln --no-build

@@ -1,0 +1,23 @@
+#!/usr/bin/env bash
+# Starts the stand-ins, then the service under mono-service in its own folder:
+#   ./start.sh [DATABASE_FILE]    (default run/lanmevan.db)
+#   ./start.sh stop               ends the service and the stand-ins
+set -euo pipefail
+cd "$(dirname "$0")"
+run=$PWD/run
+out=$PWD/002_LanmeVan/src/bin/Debug/net48
+if [ "${1:-}" = stop ]; then
+    kill $(cat "$run/lanmevan.lock") || true
+    sleep 1
+    kill $(cat "$run"/*.pid) || true
+    rm -f "$run"/*.pid
+    exit 0
+fi
+mkdir -p "$run"
+dotnet build LanmeVan.sln
+dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll "${1:-$run/lanmevan.db}" > "$run/sqlserver.log" 2>&1 &
+echo $! > "$run/sqlserver.pid"
+for i in $(seq 100); do (echo > /dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.2; done
+cd "$out"
+MONO_IOMAP=all mono-service -l:"$run/lanmevan.lock" -d:"$out" LanmeVan.exe
+echo "LanmeVan started; ./start.sh stop ends it"
