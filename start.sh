@@ -7,14 +7,19 @@ cd "$(dirname "$0")"
 run=$PWD/run
 out=$PWD/002_LanmeVan/src/bin/Debug/net48
 if [ "${1:-}" = stop ]; then
-    kill $(cat "$run/lanmevan.lock") || true
-    sleep 1
+    service=$(cat "$run/lanmevan.lock")
+    kill "$service" || true
+    # OnStop waits for the export threads, each of which may be in a read of up to 20 s.
+    for i in $(seq 60); do kill -0 "$service" 2>/dev/null || break; sleep 0.5; done
     kill $(cat "$run"/*.pid) || true
     rm -f "$run"/*.pid
     exit 0
 fi
 mkdir -p "$run"
 dotnet build LanmeVan.sln
+gcc -shared -fPIC -o "$out/Dibalscop.dll" stubs/Dibalscop/Dibalscop.c
+export SCALES_DIR=${SCALES_DIR:-$run/scales}
+mkdir -p "$SCALES_DIR"
 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll "${1:-$run/lanmevan.db}" > "$run/sqlserver.log" 2>&1 &
 echo $! > "$run/sqlserver.pid"
 for i in $(seq 100); do (echo > /dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.2; done

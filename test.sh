@@ -1,11 +1,14 @@
 #!/usr/bin/env bash
 # Builds everything and runs every test (the README's test command), with the SQL Server
-# stand-in on 127.0.0.1,1433 over a new database.
+# stand-in on 127.0.0.1,1433 over a new database and the scales' stand-ins in a new folder.
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 dotnet build LanmeVan.sln
 work=$(mktemp -d)
+gcc -shared -fPIC -o 002_LanmeVan/tests/bin/Debug/net48/Dibalscop.dll stubs/Dibalscop/Dibalscop.c
+export SCALES_DIR=$work/scales
+mkdir -p "$SCALES_DIR"
 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll "$work/test.db" > "$work/sql.log" 2>&1 &
 sql=$!
 trap 'kill $sql; rm -rf "$work"' EXIT

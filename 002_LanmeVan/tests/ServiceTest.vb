@@ -120,3 +120,28 @@ Public Module Db
         Next
     End Sub
 End Module
+
+''' <summary>
+''' The scales' stand-ins: a scale is a folder named by its IP address under SCALES_DIR.
+''' </summary>
+Public Module Scales
+    Public Function Folder(ByVal Ip As String) As String
+        Dim Path As String = IO.Path.Combine(Environment.GetEnvironmentVariable("SCALES_DIR"), Ip)
+        If IO.Directory.Exists(Path) Then IO.Directory.Delete(Path, True)
+        IO.Directory.CreateDirectory(Path)
+        Return Path
+    End Function
+
+    Public Function Registers(ByVal Ip As String) As String()
+        Dim Path As String = IO.Path.Combine(Environment.GetEnvironmentVariable("SCALES_DIR"), Ip, "registers.txt")
+        Return If(IO.File.Exists(Path), IO.File.ReadAllLines(Path), New String() {})
+    End Function
+
+    Public Sub AddScale(ByVal Master As String, ByVal Ip As String, ByVal Model As Integer, ByVal Active As Boolean)
+        Exec("INSERT INTO DalbebexScale (MasterAddress, IpAddress, Model, Active) VALUES (@p0, @p1, @p2, @p3)", Master, Ip, Model, Active)
+    End Sub
+
+    Public Function ScaleID(ByVal Ip As String) As Integer
+        Return Scalar("SELECT ID FROM DalbebexScale WHERE (IpAddress = @p0)", Ip)
+    End Function
+End Module
