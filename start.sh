@@ -20,6 +20,8 @@ fi
 mkdir -p "$run"
 dotnet build LanmeVan.sln
 gcc -shared -fPIC -o "$out/Dibalscop.dll" stubs/Dibalscop/Dibalscop.c
+cp stubs/Model3/dbsapidemo.exe "$out/"
+export PATH=$PWD/stubs/Model3:$PATH
 export SCALES_DIR=${SCALES_DIR:-$run/scales}
 mkdir -p "$SCALES_DIR"
 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll "${1:-$run/lanmevan.db}" > "$run/sqlserver.log" 2>&1 &

@@ -7,6 +7,8 @@ export MONO_IOMAP=all
 dotnet build LanmeVan.sln
 work=$(mktemp -d)
 gcc -shared -fPIC -o 002_LanmeVan/tests/bin/Debug/net48/Dibalscop.dll stubs/Dibalscop/Dibalscop.c
+cp stubs/Model3/dbsapidemo.exe 002_LanmeVan/tests/bin/Debug/net48/
+export PATH=$PWD/stubs/Model3:$PATH
 export SCALES_DIR=$work/scales
 mkdir -p "$SCALES_DIR"
 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll "$work/test.db" > "$work/sql.log" 2>&1 &

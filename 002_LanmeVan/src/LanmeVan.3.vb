@@ -522,8 +522,8 @@ ByVal e As System.Timers.ElapsedEventArgs)
                             End If
 
                             Dim resJS As String = String.Empty
-                            ItemCount = scaledllCount
                             resJS = dllutil.extractFromDB(ConStr, ScaleStr)
+                            ItemCount = scaledllCount
                             SendPO = dllutil.SendPlus(RowScale2("IpAddress").ToString, resJS, -1)
                             If ItemCount > 0 Then
                                 ' The reply text "0x06" counts as success and is stored as "OK".
