@@ -64,12 +64,11 @@ Partial Public Class LanmeVan
                             Else
                                 dConn.Close()
                                 ' The remainder of TotalBytes after its eight-character prefix
-                                ' "Cyvelin:" is sorted
-                                ' as a bigint, descending, so the first row holds the largest
-                                ' stored receipt id. The next download starts one past it: if the
-                                ' largest is 1045, 1046 is requested. A non-numeric remainder
-                                ' makes CONVERT fail, and the outer Catch then ends the pass for
-                                ' all remaining scales.
+                                ' "Cyvelin:" is sorted as a bigint, descending, so the first row
+                                ' holds the largest stored receipt id. The next download starts one
+                                ' past it: if the largest is 1045, 1046 is requested. A non-numeric
+                                ' remainder makes CONVERT fail, and the outer Catch then ends the
+                                ' pass for all remaining scales.
                                 Dim sComm2 = New SqlClient.SqlCommand("SELECT ID, SUBSTRING(TotalBytes, 9, ABS(LEN(TotalBytes) - 8)) AS IDRec, Saat, ScaleDate, ScaleNo, RecieptNo, GoodID, Amount, Price, RowPrice, FinalPrice FROM DalbebexSale WHERE (SUBSTRING(TotalBytes, 1, 8) = N'Cyvelin:') AND (ScaleNo = @ScaleNo) ORDER BY CONVERT(bigint, SUBSTRING(TotalBytes, 9, ABS(LEN(TotalBytes) - 8))) DESC", dConn)
                                 sComm2.Parameters.AddWithValue("@ScaleNo", scaleRow("MasterAddress"))
                                 dConn.Open()

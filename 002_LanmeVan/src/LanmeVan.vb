@@ -427,10 +427,10 @@ ByVal pathLogs As String) As Integer
                 ' The fields are: a code of 6 characters, a direct key of 3, the last 7 price
                 ' digits, and a name of 40 characters split into two 20-character halves
                 ' (characters 1 to 20 and 21 to 40) by WriteInput. TIMEOUT (20) is used as that
-                ' half width. The section is padded to 4 characters,
-                ' for example 5 gives "0005". The 13-character barcode follows, and
-                ' the first price digit sits near the end. For example, "00001250" puts "0001250"
-                ' in the price field and "0" in the late field.
+                ' half width. The section is padded to 4 characters, for example 5 gives "0005".
+                ' The 13-character barcode follows, and the first price digit sits near the end.
+                ' For example, "00001250" puts "0001250" in the price field and "0" in the late
+                ' field.
                 ItemStr = "AGM" & Mid("000000", 1, 6 - Len(Convert.ToString(dr("Code").ToString()))) & Convert.ToString(dr("Code").ToString()) & Mid("000", 1, 3 - Len(Convert.ToString(dr("DirectKey").ToString()))) & Convert.ToString(dr("DirectKey").ToString) & Mid(Price, 2) & WriteInput(Mid(Convert.ToString(dr("Name")) & Space(TIMEOUT), 1, TIMEOUT) & Mid(Mid(Convert.ToString(dr("Name")), TIMEOUT + 1, TIMEOUT) & Space(TIMEOUT), 1, TIMEOUT)) & Tp & Mid("000", 1, 4 - Len(Convert.ToString(dr("Section").ToString()))) & Convert.ToString(dr("Section").ToString()) & "000" & Tp & "000000000" & ExpireStr & "000000" & TareStr & Mid("0000000000000", 1, 13 - Len(Convert.ToString(dr("BarCode").ToString()))) & Convert.ToString(dr("BarCode")) & "000000" & Mid(Price, 1, 1) & "00000000000000"
                 oRegister = New DalbebexRegister(ItemStr, 0)
                 names.Add(oRegister)

@@ -111,5 +111,8 @@ Public Class Model01Tests
         Dim Sale As DataRow = Table("SELECT TotalBytes, ScaleNo FROM DalbebexSale").Rows(0)
         Assert.Equal("0000120012500001250 sale one", Sale("TotalBytes"))
         Assert.Equal(CByte(6), Sale("ScaleNo"))
+        Dim Threads() As Threading.Thread = Service.Field("oExportScaleThread")
+        Service.StopService()
+        Assert.False(Threads(0).IsAlive)
     End Sub
 End Class
