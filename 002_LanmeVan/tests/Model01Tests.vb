@@ -19,9 +19,7 @@ Public Class Model01Tests
 
     ''' <summary>A licensed service, one scale with a folder unless unreachable, the two items.</summary>
     Private Function Setup(ByVal Master As String, ByVal Model As Integer, ByVal Active As Boolean, Optional ByVal Reachable As Boolean = True) As TestService
-        Dim Service As TestService = StartService(Licensed:=True)
-        If Reachable Then Folder("127.0.1." & Master)
-        AddScale(Master, "127.0.1." & Master, Model, Active)
+        Dim Service As TestService = StartWithScale(Master, "127.0.1." & Master, Model, Active, Reachable)
         AddItems()
         Return Service
     End Function

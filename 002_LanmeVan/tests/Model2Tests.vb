@@ -44,8 +44,7 @@ Public Class Model2Tests
 
     <Fact>
     Public Sub TickSendsItemsToAnActiveScale()
-        Dim Service As TestService = StartService(Licensed:=True)
-        AddScale("1", "127.0.0.3", 2, True)
+        Dim Service As TestService = StartWithScale("1", "127.0.0.3", 2, True, WithFolder:=False)
         AddItem(12, "سيب", 1250, 0, 0)
         AddItem(13, "Pear", 990, 1, 0)
         Dim Frames = Listen("127.0.0.3")
@@ -69,8 +68,7 @@ Public Class Model2Tests
 
     <Fact>
     Public Sub InactiveScaleGetsTheQueueOnceActive()
-        Dim Service As TestService = StartService(Licensed:=True)
-        AddScale("2", "127.0.0.11", 2, False)
+        Dim Service As TestService = StartWithScale("2", "127.0.0.11", 2, False, WithFolder:=False)
         AddItem(12, "Apple", 1250, 0, 0)
         Service.Tick("OnTimer")
         Assert.Equal(1, Scalar("SELECT COUNT(*) FROM UnSendItem WHERE (Model = 2) AND ([Off] = 0)"))
@@ -84,8 +82,7 @@ Public Class Model2Tests
 
     <Fact>
     Public Sub SilentScaleKeepsTheItemsFlagged()
-        Dim Service As TestService = StartService(Licensed:=True)
-        AddScale("3", "127.0.0.12", 2, True)
+        Dim Service As TestService = StartWithScale("3", "127.0.0.12", 2, True, WithFolder:=False)
         AddItem(12, "Apple", 1250, 0, 0)
         Service.Tick("OnTimer")
         Assert.Equal(1, Scalar("SELECT COUNT(*) FROM DalbebexItem WHERE (NewArrival = 1)"))
@@ -94,8 +91,7 @@ Public Class Model2Tests
 
     <Fact>
     Public Sub StatusComesFromStatusOrUnits()
-        Dim Service As TestService = StartService(Licensed:=True)
-        AddScale("4", "127.0.0.13", 2, True)
+        Dim Service As TestService = StartWithScale("4", "127.0.0.13", 2, True, WithFolder:=False)
         AddItem(12, "A", 100, 0, 0)
         AddItem(13, "B", 100, 1, 0)
         AddItem(14, "C", 100, 1, 7)

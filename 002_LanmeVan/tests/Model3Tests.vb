@@ -36,9 +36,7 @@ Public Class Model3Tests
 
     <Fact>
     Public Sub TickSendsItemsAndTheScaleHoldsThem()
-        Dim Service As TestService = StartService(Licensed:=True)
-        Folder("127.0.3.1")
-        AddScale("1", "127.0.3.1", 3, True)
+        Dim Service As TestService = StartWithScale("1", "127.0.3.1", 3, True)
         AddItems()
         Service.Tick("OnTimer")
 
@@ -66,8 +64,7 @@ Public Class Model3Tests
 
     <Fact>
     Public Sub UnreachableScaleGetsTheDriversErrorCode()
-        Dim Service As TestService = StartService(Licensed:=True)
-        AddScale("2", "127.0.3.2", 3, True)
+        Dim Service As TestService = StartWithScale("2", "127.0.3.2", 3, True, WithFolder:=False)
         AddItems()
         Service.Tick("OnTimer")
         Assert.Equal("0x1", Scalar("SELECT SendResult FROM DalbebexScale"))
@@ -76,9 +73,7 @@ Public Class Model3Tests
 
     <Fact>
     Public Sub InactiveScaleGetsTheQueueOnceActive()
-        Dim Service As TestService = StartService(Licensed:=True)
-        Folder("127.0.3.3")
-        AddScale("3", "127.0.3.3", 3, False)
+        Dim Service As TestService = StartWithScale("3", "127.0.3.3", 3, False)
         AddItems()
         Service.Tick("OnTimer")
         Assert.Equal(2, Scalar("SELECT COUNT(*) FROM UnSendItem WHERE (Model = 3) AND ([Off] = 0)"))

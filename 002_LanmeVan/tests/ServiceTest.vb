@@ -63,6 +63,14 @@ Public MustInherit Class ServiceTest
         Return Service
     End Function
 
+    ''' <summary>A licensed service and one scale, with a stand-in folder unless WithFolder is False.</summary>
+    Protected Function StartWithScale(ByVal Master As String, ByVal Ip As String, ByVal Model As Integer, ByVal Active As Boolean, Optional ByVal WithFolder As Boolean = True) As TestService
+        Dim Service As TestService = StartService(Licensed:=True)
+        If WithFolder Then Folder(Ip)
+        AddScale(Master, Ip, Model, Active)
+        Return Service
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each Service As TestService In Services
             Service.StopService()
