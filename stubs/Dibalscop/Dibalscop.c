@@ -81,13 +81,15 @@ int ReadRegister(int *serverHandle, unsigned char *reg, const char *scaleIpAddre
         char *text = malloc(size + 1);
         size_t got = fread(text, 1, size, f);
         text[got] = 0;
-        char *end = strchr(text, '\n');
-        size_t length = end ? (size_t)(end - text) : got;
-        if (length > 0) {
+        /* Blank lines before the sale are dropped with it. */
+        char *line = text + strspn(text, "\r\n");
+        char *end = strchr(line, '\n');
+        size_t length = end ? (size_t)(end - line) : strlen(line);
+        if (line != text || length > 0) {
             size_t copied = length < 130 ? length : 130;
             memset(reg, 0, 130);
-            memcpy(reg, text, copied);
-            const char *rest = end ? end + 1 : text + got;
+            memcpy(reg, line, copied);
+            const char *rest = end ? end + 1 : line + length;
             rewind(f);
             fwrite(rest, 1, strlen(rest), f);
             fflush(f);
