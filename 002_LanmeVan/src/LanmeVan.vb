@@ -81,7 +81,7 @@ ByVal pathLogs As String) As Integer
         conn = New SqlConnection(ConStr)
         ' Every statement checks sysobjects or syscolumns first, so running this again on an
         ' existing database changes nothing.
-        Dim Comm As New SqlCommand("IF NOT EXISTS (SELECT name FROM sysobjects WHERE (name = N'DalbebexSale')) BEGIN CREATE TABLE DalbebexSale (ID bigint NOT NULL PRIMARY KEY CLUSTERED IDENTITY (1, 1), TotalBytes nvarchar(130) NOT NULL DEFAULT (''), Saat datetime NOT NULL DEFAULT (getdate()), ScaleDate nvarchar(16) NOT NULL DEFAULT (''), ScaleNo tinyint NOT NULL DEFAULT (0), RecieptNo int NOT NULL DEFAULT (0), GoodID bigint NOT NULL DEFAULT (0), PluDesc int NOT NULL DEFAULT (0), Code nvarchar(20) NOT NULL DEFAULT (''), ItemCode nvarchar(5) NOT NULL DEFAULT (''), Amount float NOT NULL DEFAULT (0), ClientKey nvarchar(5) NOT NULL DEFAULT (''), Price float NOT NULL DEFAULT (0), RowPrice float NOT NULL DEFAULT (0), FinalPrice float NOT NULL DEFAULT (0)) END", conn)
+        Dim Comm As New SqlCommand("IF NOT EXISTS (SELECT name FROM sysobjects WHERE (name = N'DalbebexSale')) BEGIN CREATE TABLE DalbebexSale (ID bigint NOT NULL PRIMARY KEY CLUSTERED IDENTITY (1, 1), TotalBytes nvarchar(130) NOT NULL DEFAULT (''), Saat datetime NOT NULL DEFAULT (getdate()), ScaleDate nvarchar(16) NOT NULL DEFAULT (''), ScaleNo tinyint NOT NULL DEFAULT (0), RecieptNo int NOT NULL DEFAULT (0), GoodID bigint NOT NULL DEFAULT (0), PluDesc int NOT NULL DEFAULT (0), Code nvarchar(20) NOT NULL DEFAULT (''), ItemCode nvarchar(5) NOT NULL DEFAULT (''), Amount float NOT NULL DEFAULT (0), ClientKey nvarchar(5) NOT NULL DEFAULT (''), Price float NOT NULL DEFAULT (0), RowPrice float NOT NULL DEFAULT (0), FinalPrice float NOT NULL DEFAULT (0), [Off] bit NOT NULL DEFAULT (0)) END", conn)
         Comm.CommandType = CommandType.Text
         conn.Open()
         Comm.ExecuteNonQuery()
@@ -169,6 +169,14 @@ ByVal pathLogs As String) As Integer
         Comm12.CommandType = CommandType.Text
         conn.Open()
         Comm12.ExecuteNonQuery()
+
+        conn.Close()
+        ' ViewSale reads [Off], which an older DalbebexSale lacks.
+        Dim Comm23 As New SqlCommand("IF NOT EXISTS (SELECT * FROM syscolumns INNER JOIN sysobjects ON syscolumns.id = sysobjects.id WHERE (syscolumns.name = N'Off') AND (sysobjects.name = N'DalbebexSale')) BEGIN ALTER TABLE DalbebexSale ADD [Off] bit NOT NULL DEFAULT (0) END", conn)
+
+        Comm23.CommandType = CommandType.Text
+        conn.Open()
+        Comm23.ExecuteNonQuery()
 
         conn.Close()
         ' Rows already present get ScaleGroup 0 here, while a newly created DalbebexScale defaults to

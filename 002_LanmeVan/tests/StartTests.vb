@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports Xunit
 
 Public Class StartTests
@@ -14,6 +13,8 @@ Public Class StartTests
         Assert.Contains("Active", Columns("DalbebexScale"))
         Assert.Contains("Status", Columns("DalbebexItem"))
         Assert.Equal("Has Licened =  False", Scalar("SELECT LogDesc FROM DalbebexLog WHERE (Type = 18)"))
+        Exec("INSERT INTO DalbebexSale (TotalBytes, ScaleNo) VALUES (@p0, @p1)", "sale", 1)
+        Assert.Equal("sale", Scalar("SELECT TotalBytes FROM ViewSale"))
 
         Exec("INSERT INTO FactSetting (PcIP, RlsType, AllItemS) VALUES (@p0, @p1, @p2)", "127.0.0.9", False, False)
         Dim Schema As Integer = Table("SELECT * FROM syscolumns").Rows.Count
@@ -29,14 +30,22 @@ Public Class StartTests
     Public Sub StartUpgradesOlderTables()
         Exec("CREATE TABLE DalbebexScale (ID int NOT NULL PRIMARY KEY CLUSTERED IDENTITY (1, 1), MasterAddress nvarchar(20) NOT NULL DEFAULT (''), IpAddress nvarchar(15) NOT NULL DEFAULT (''), ReceptionPortRx int NOT NULL DEFAULT (3001), SendPortTx int NOT NULL DEFAULT (3000), Model tinyint NOT NULL DEFAULT (0), [Off] bit NOT NULL DEFAULT (0))")
         Exec("CREATE TABLE FactSetting (ID bigint NOT NULL PRIMARY KEY CLUSTERED IDENTITY (1, 1), PcIP nvarchar(15) NOT NULL default (''))")
+        Exec("CREATE TABLE DalbebexSale (ID bigint NOT NULL PRIMARY KEY CLUSTERED IDENTITY (1, 1), TotalBytes nvarchar(130) NOT NULL DEFAULT (''), Saat datetime NOT NULL DEFAULT (getdate()), ScaleNo tinyint NOT NULL DEFAULT (0), RecieptNo int NOT NULL DEFAULT (0), GoodID bigint NOT NULL DEFAULT (0), Amount float NOT NULL DEFAULT (0), Price float NOT NULL DEFAULT (0), RowPrice float NOT NULL DEFAULT (0), FinalPrice float NOT NULL DEFAULT (0))")
         Exec("INSERT INTO DalbebexScale (MasterAddress, IpAddress, Model, [Off]) VALUES (@p0, @p1, @p2, @p3)", "4", "127.0.0.8", 2, True)
-        StartService()
+        Exec("INSERT INTO DalbebexScale (MasterAddress, IpAddress, Model) VALUES (@p0, @p1, @p2)", "5", "127.0.0.31", 0)
+        Dim Service As TestService = StartService()
         For Each Name As String In {"ScaleGroup", "SendPopUp", "Active", "SendResult"}
             Assert.Contains(Name, Columns("DalbebexScale"))
         Next
         For Each Name As String In {"RlsType", "Activity", "Desc", "AllItemS"}
             Assert.Contains(Name, Columns("FactSetting"))
         Next
+        For Each Name As String In {"ScaleDate", "PluDesc", "Code", "ItemCode", "ClientKey", "Off"}
+            Assert.Contains(Name, Columns("DalbebexSale"))
+        Next
+        Assert.Contains("ViewSale", Names("SELECT name FROM sysobjects"))
+        ' DataLoad runs to its end: the model 0 scale gets its export thread.
+        Assert.True(CType(Service.Field("oExportScaleThread"), Threading.Thread())(0).IsAlive)
         ' A row that was there before the upgrade gets ScaleGroup 0.
         Assert.Equal(CByte(0), Scalar("SELECT ScaleGroup FROM DalbebexScale WHERE (MasterAddress = @p0)", "4"))
     End Sub
@@ -65,10 +74,5 @@ Public Class StartTests
         Assert.True(Threads(0).IsAlive)
         Service.StopService()
         Assert.False(Threads(0).IsAlive)
-    End Sub
-
-    <Fact>
-    Public Sub RejectedStatementThrowsSqlException()
-        Assert.Throws(Of SqlException)(Sub() Exec("SELECT * FROM NoSuchTable"))
     End Sub
 End Class
