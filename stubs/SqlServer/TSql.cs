@@ -119,6 +119,8 @@ class TSqlEngine
             var body = statement.GetRange(at + 1, statement.Count - at - 1);
             if (body[0].Is("(") && Match(body, 0) == body.Count - 1) body = body.GetRange(1, body.Count - 2);
             string name = statement[at - 1].Text;
+            // SQLite checks a view's names only when it is read; SQL Server refuses it at once.
+            NonQuery("SELECT * FROM (" + Translate(body) + ") LIMIT 0", null);
             NonQuery("CREATE VIEW " + Quote(name) + " AS " + Translate(body), null);
             results.Add(new QueryResult());
         }
@@ -314,7 +316,8 @@ class TSqlEngine
         return o.ToString();
     }
 
-    static string Quote(string name) => "\"" + name.Replace("\"", "\"\"") + "\"";
+    // SQLite reads a double-quoted name that matches no column as a string; a bracketed one never.
+    static string Quote(string name) => "[" + name + "]";
 
     static int Match(List<Token> t, int open)
     {
