@@ -118,10 +118,10 @@ class TSqlEngine
             int at = statement.FindIndex(k => k.Is("AS"));
             var body = statement.GetRange(at + 1, statement.Count - at - 1);
             if (body[0].Is("(") && Match(body, 0) == body.Count - 1) body = body.GetRange(1, body.Count - 2);
-            string name = statement[at - 1].Text;
+            string name = statement[at - 1].Text, query = Translate(body);
             // SQLite checks a view's names only when it is read; SQL Server refuses it at once.
-            NonQuery("SELECT * FROM (" + Translate(body) + ") LIMIT 0", null);
-            NonQuery("CREATE VIEW " + Quote(name) + " AS " + Translate(body), null);
+            NonQuery("SELECT * FROM (" + query + ") LIMIT 0", null);
+            NonQuery("CREATE VIEW " + Quote(name) + " AS " + query, null);
             results.Add(new QueryResult());
         }
         else
