@@ -155,9 +155,9 @@ namespace SolnoVio
                         catch (Exception e)
                         {
                             MessageCenter.getInstance().Log(tag, "45--" + e.Message);
-                            // A parse failure gives a single zero byte, not four, which shortens
-                            // the record.
-                            return new byte[1];
+                            // A parse failure gives four zero bytes, so the record keeps its
+                            // length.
+                            return new byte[4];
                         }
                     case TYPE_RECSIZE:
                        return enCodingToByteArray(input, TYPE_WORD);

@@ -81,17 +81,15 @@ namespace SolnoVio
 
             clientsocket.Send(headdata);
 
-            // If the header receives no reply within the 5-second ReceiveTimeout, the socket is
-            // closed and stopThread is set, so no records are sent and the trailer is skipped.
+            // If the header receives no reply within the 5-second ReceiveTimeout, or the scale
+            // closes the connection, the socket is closed and the call throws, so no records are
+            // sent and the trailer is skipped.
             try
             {
                 byte[] bytes = new byte[1024];
-                while (clientsocket.Receive(bytes) <= 0)
+                if (clientsocket.Receive(bytes) <= 0)
                 {
-                    if (stopThread)
-                    {
-                        break;
-                    }
+                    throw new Exception("the connection was closed");
                 }
             }
             catch(Exception e)
@@ -99,21 +97,22 @@ namespace SolnoVio
                 MessageCenter.getInstance().Log(tag, "no headdata response received, timeout " + e.Message);
                 stopThread = true;
                 clientsocket.Close();
+                throw new Exception("No answer to the header from the Scale at " + scaleip + " due to " + e.Message);
             }
 
             MessageCenter.getInstance().Log(tag, "begin to send datas of " + data.Count);
             // The records are sent one at a time, and each waits for a reply before the next is
-            // sent. The scan stops once stopThread is set by the timer or the header failure.
+            // sent.
             for (int index = 0; index < data.Count && !stopThread; index++)
             {
                 if (clientsocket.Connected)
                 {
+                    System.Timers.Timer receivedDataTimer = null;
                     try
                     {
-                        // The timer runs alongside ReceiveTimeout. When it fires, the next receive
-                        // check ends the loop and halts the remaining records, but it does not
-                        // interrupt a Receive already in progress.
-                        System.Timers.Timer receivedDataTimer = new System.Timers.Timer(timeout);
+                        // The timer runs alongside ReceiveTimeout. When it fires, the receive
+                        // check throws, but it does not interrupt a Receive already in progress.
+                        receivedDataTimer = new System.Timers.Timer(timeout);
                         receivedDataTimer.Elapsed += new ElapsedEventHandler(timeOutStop);
                         receivedDataTimer.AutoReset = false;
                         receivedDataTimer.Enabled = true;
@@ -121,18 +120,20 @@ namespace SolnoVio
                         clientsocket.Send(data[index]);
                         
                         byte[] bytes = new byte[1024];
-                        // A reply of zero bytes means the peer has closed. This loop spins until
-                        // data arrives, until the stop flag is set, or until the receive timeout
-                        // throws.
-                        while (clientsocket.Receive(bytes) <= 0 && !stopThread)
+                        // A reply of zero bytes means the peer has closed. That, a reply after
+                        // the timer fired, or the receive timeout fails the record.
+                        if (clientsocket.Receive(bytes) <= 0 || stopThread)
                         {
+                            throw new Exception("no reply to the record in time");
                         }
                         receivedDataTimer.Stop();
                     }catch(Exception e)
                     {
                         // Any send or receive error, including a receive timeout, aborts the whole
-                        // session without sending the trailer, and the socket is left open.
+                        // session without sending the trailer, and the socket is closed.
                         MessageCenter.getInstance().Log(tag, "Send data fail to " + scaleip + " ex: " + e.Message);
+                        receivedDataTimer?.Dispose();
+                        clientsocket.Close();
                         throw new Exception("Send data fail to " + scaleip + " due to " + e.Message);
                     }
                 }

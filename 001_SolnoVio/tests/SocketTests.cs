@@ -105,11 +105,38 @@ namespace SolnoVio.Tests
         }
 
         [Fact]
-        public void NoAnswerToHeaderSendsNoRecord()
+        public void NoAnswerToHeaderSendsNoRecordAndThrows()
         {
             var frames = Listen("127.0.0.6", answer: false);
-            Socket.sendPlusToScale("127.0.0.6", new List<PluItem> { Item(1, "A", "1") });
+            Assert.Throws<Exception>(() => Socket.sendPlusToScale("127.0.0.6", new List<PluItem> { Item(1, "A", "1") }));
             Assert.Equal(11, frames.Result.Single().Length);
+        }
+
+        [Theory]
+        [InlineData("127.0.0.8", 0)]
+        [InlineData("127.0.0.9", 1)]
+        public void ScaleClosingAfterHeaderOrRecordThrows(string ip, int answered)
+        {
+            var listener = new TcpListener(IPAddress.Parse(ip), 2000);
+            listener.Start();
+            var scale = Task.Run(() =>
+            {
+                using (var client = listener.AcceptSocket())
+                {
+                    var buffer = new byte[65536];
+                    for (int i = 0; i < answered; i++)
+                    {
+                        client.Receive(buffer);
+                        client.Send(new byte[] { 0x06 });
+                    }
+                    client.Receive(buffer);
+                }
+                listener.Stop();
+            });
+            var send = Task.Run(() => Socket.sendPlusToScale(ip, new List<PluItem> { Item(1, "A", "1"), Item(2, "B", "2") }));
+            var error = Assert.Throws<AggregateException>(() => send.Wait(15000));
+            Assert.Contains(ip, error.InnerException.Message);
+            scale.Wait();
         }
 
         [Fact]
