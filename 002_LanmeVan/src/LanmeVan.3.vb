@@ -25,6 +25,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
         On Error GoTo L0
         Dim PriceMul As Double = 0
         Dim ItemCount As Integer = 0
+        Dim NewItemCount As Integer = 0
         Dim ItemList As New List(Of Saba.PluItem)
         Dim QueryItem As String = String.Empty
         Dim SendOK As Long = 0
@@ -51,7 +52,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                 ' This counts the items eligible for models 0 and 1: positive PluDesc, flagged
                 ' new, price under 100,000,000. COUNT(*) always returns one row, so the loop runs
                 ' once. The count goes into the model 0/1 log lines and gates whether they are
-                ' written at all.
+                ' written at all. NewItemCount keeps it to gate the model 3 block.
                 Using CmdUnSendItem As New SqlCommand("SELECT COUNT(*) AS ID FROM (SELECT TOP 100 PERCENT * FROM DalbebexItem WHERE (PluDesc > 0) AND (NewArrival = 1) AND (Price < 100000000)) AS Query", ConItem)
                     Using AdpUnSendItem As New SqlDataAdapter(CmdUnSendItem)
                         AdpUnSendItem.Fill(TbUnSendItem)
@@ -59,6 +60,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                 End Using
                 For Each RowUnSendItem As DataRow In TbUnSendItem.Rows
                     ItemCount = CLng(RowUnSendItem("ID").ToString)
+                    NewItemCount = ItemCount
                 Next
             End Using
 
@@ -201,10 +203,10 @@ ByVal e As System.Timers.ElapsedEventArgs)
                             Dim CheckArg2 As String = String.Empty
                             rgs2 = GetRegister2()
                             Dim ptr22 As IntPtr = RegistersSend(scales, scales.Length, rgs2, rgs2.Length, 0, 0)
-                            ' This reply overwrites CheckArg from the item send above, so only the
-                            ' text send's reply decides the logged result and whether SendOK
-                            ' counts this scale.
-                            CheckArg = Marshal.PtrToStringAnsi(ptr22)
+                            ' After an OK item send, the text send's reply decides the logged
+                            ' result and whether SendOK counts this scale; a failed item send keeps
+                            ' its own reply.
+                            If CheckArg = "OK" Then CheckArg = Marshal.PtrToStringAnsi(ptr22)
                             If ItemCount > 0 Then
                                 ' Mid keeps at most 100 characters, so only a reply of exactly
                                 ' "OK" counts as success. The same cut text goes to SendResult,
@@ -369,12 +371,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                         ds.Tables("Items").Clear()
                         DaItems.Fill(ds, "Items")
                         ItemCount = ds.Tables("Items").Rows.Count
-                        ' SendCount is reset for each model 2 scale and becomes a 0/1 flag meaning
-                        ' "this scale had items". It no longer holds the scale count set for
-                        ' models 0 and 1.
-                        SendCount = 0
                         For Each RowItem As DataRow In ds.Tables("Items").Rows
-                            SendCount = 1
                             Dim NewPlus As New Saba.PluItem
                             NewPlus.PLUNO = Convert.ToString(RowItem("PluDesc").ToString)
                             NewPlus.ITEMCODE = Convert.ToString(RowItem("ItemCode").ToString)
@@ -411,7 +408,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                             ' the tick about 4 s per scale.
                             Threading.Thread.Sleep(8)
                         Next
-                        If SendCount > 0 Then
+                        If ItemCount > 0 Then
 
 
                             ' No reply is read from this send. The scale is marked 'OK' and
@@ -430,11 +427,10 @@ ByVal e As System.Timers.ElapsedEventArgs)
                                 ConScale.Open()
                                 CmdScaleR.ExecuteNonQuery()
                                 ConScale.Close()
-                                ' Both counters are set to 1, not incremented. After a model 2
-                                ' scale with items they are therefore equal, whatever the model
-                                ' 0/1 loop counted.
-                                SendOK = 1
-                                SendCount = 1
+                                ' Both counters count this scale, so a model 0/1 scale that
+                                ' failed above still keeps the items flagged.
+                                SendOK += 1
+                                SendCount += 1
                             End If
                         End If
                     Next
@@ -445,7 +441,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
             End If
             '--------------------------------------------Avery-----------------------------------------------------
             '------------------------------------------------------------------------------------------------------
-            If ItemCount > 0 Then
+            If NewItemCount > 0 Then
 
                 ConItem.Open()
                 Dim CmdScale52 As New SqlCommand("SELECT * FROM DalbebexScale WHERE ([Off] = 0) AND (Model = 3)", ConItem)
@@ -532,7 +528,9 @@ ByVal e As System.Timers.ElapsedEventArgs)
                                 If SendPO.ToString = "0x06" Then
                                     SendPO = "OK"
                                 End If
+                                SendCount += 1
                                 If SendPO = "OK" Then
+                                    SendOK += 1
                                     Dim CmdScaleR As New Data.SqlClient.SqlCommand("BEGIN UPDATE DalbebexScale SET SendResult = @SendResult, SendPopUp = 1 WHERE (IpAddress = @IpAddress) INSERT INTO DalbebexLog (LogDesc, ScaleID, Type) VALUES (@LogDesc, @ScaleID, 1) END", ConScale)
                                     CmdScaleR.CommandType = CommandType.Text
                                     CmdScaleR.Parameters.AddWithValue("@SendResult", SendPO.ToString)
@@ -554,8 +552,8 @@ ByVal e As System.Timers.ElapsedEventArgs)
                                 ConScale.Close()
                             End If
                             ' Both counters are set to 1 only when neither was set yet, so the
-                            ' flag reset below still happens. Model 3 replies never change the
-                            ' counters, so a failed model 3 send does not keep items flagged.
+                            ' flag reset below still happens. A model 3 scale with items was
+                            ' counted above, so a failed model 3 send keeps the items flagged.
                             If SendOK = 0 And SendCount = 0 Then
                                 SendOK = 1
                                 SendCount = 1
@@ -572,8 +570,8 @@ ByVal e As System.Timers.ElapsedEventArgs)
 
             ' Flags are cleared for every item only when SendOK equals SendCount. Otherwise all
             ' items stay flagged, and the whole send repeats on the next tick, including the
-            ' queuing for inactive scales. The model 2 block overwrites both counters, so this
-            ' test sees what the last processed block left.
+            ' queuing for inactive scales. Every block adds its scales to both counters, so one
+            ' failed scale of any model keeps the items flagged.
             If SendOK = SendCount Then
 
                 ' This clears every flagged item, including ones left out of the sends by the
@@ -643,7 +641,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                         Dim CheckArg2 As String = String.Empty
                         rgs2 = GetRegister2()
                         Dim ptr231 As IntPtr = RegistersSend(scales, scales.Length, rgs2, rgs2.Length, 0, 0)
-                        CheckArg = Marshal.PtrToStringAnsi(ptr231)
+                        If CheckArg = "OK" Then CheckArg = Marshal.PtrToStringAnsi(ptr231)
                         If ItemCount > 0 Then
                             If Mid(CheckArg, 1, 100) = "OK" Then
                                 ' One batch marks the queue rows done, stores the result and
@@ -698,9 +696,9 @@ ByVal e As System.Timers.ElapsedEventArgs)
                             ' when the rows are marked done. Type here is the raw Units value,
                             ' mapped to 124/125 below, so DalbebexItem.Status is not used on resend.
                             ' NewArrival is fixed at 1.
-                            ItemStr = "SELECT PluDesc, BLCNO, ItemCode, Name, Price, Type, Section, F1F2, LFMT, BCDF, UBCD, VATNO, CAST(TARE AS int) AS TARE, ExpireDate, Txt07, Txt08, Txt09, SaleDay, SaleTime, PackDay, PackTime, NewArrival FROM (SELECT TOP 100 PERCENT DalbebexItem.PluDesc, CASE WHEN LEN(DalbebexItem.code) < 13 THEN SUBSTRING(N'0000000000000', 1, 13 - LEN(DalbebexItem.Code)) + DalbebexItem.Code ELSE SUBSTRING(DalbebexItem.Code, 1, 13) END AS BLCNO, SUBSTRING(N'0000000000000', 1, 5 - LEN(DalbebexItem.ItemCode)) + DalbebexItem.ItemCode AS ItemCode, DalbebexItem.[Desc] AS Name, DalbebexItem.Price / 10 AS Price, DalbebexItem.Units AS Type, DalbebexItem.Section, DalbebexItem.F1F2, DalbebexItem.LFMT, DalbebexItem.BCDF, DalbebexItem.UBCD, DalbebexItem.VATNO, DalbebexItem.TARE, DalbebexItem.ExpireDate, DalbebexItem.Txt07, DalbebexItem.Txt08, DalbebexItem.Txt09, ABS(DalbebexItem.SaleDay) AS SaleDay, ABS(DalbebexItem.SaleTime) AS SaleTime, ABS(DalbebexItem.PackDay) AS PackDay, ABS(DalbebexItem.PackTime) AS PackTime, 1 AS NewArrival FROM DalbebexItem INNER JOIN UnSendItem ON DalbebexItem.ID = UnSendItem.GoodID WHERE (DalbebexItem.Price < 100000000) AND (UnSendItem.[Off] = 0) AND (UnSendItem.ScaleID = @ScaleID)) AS Query"
+                            ItemStr = "SELECT PluDesc, BLCNO, ItemCode, Name, Price, Type, Section, F1F2, LFMT, BCDF, UBCD, VATNO, CAST(TARE AS int) AS TARE, ExpireDate, Txt07, Txt08, Txt09, SaleDay, SaleTime, PackDay, PackTime, NewArrival FROM (SELECT TOP 100 PERCENT DalbebexItem.PluDesc, CASE WHEN LEN(DalbebexItem.code) < 13 THEN SUBSTRING(N'0000000000000', 1, 13 - LEN(DalbebexItem.Code)) + DalbebexItem.Code ELSE SUBSTRING(DalbebexItem.Code, 1, 13) END AS BLCNO, SUBSTRING(N'0000000000000', 1, 5 - LEN(DalbebexItem.ItemCode)) + DalbebexItem.ItemCode AS ItemCode, DalbebexItem.[Desc] AS Name, DalbebexItem.Price / 10 AS Price, DalbebexItem.Units AS Type, DalbebexItem.Section, DalbebexItem.F1F2, DalbebexItem.LFMT, DalbebexItem.BCDF, DalbebexItem.UBCD, DalbebexItem.VATNO, DalbebexItem.TARE, DalbebexItem.ExpireDate, DalbebexItem.Txt07, DalbebexItem.Txt08, DalbebexItem.Txt09, ABS(DalbebexItem.SaleDay) AS SaleDay, ABS(DalbebexItem.SaleTime) AS SaleTime, ABS(DalbebexItem.PackDay) AS PackDay, ABS(DalbebexItem.PackTime) AS PackTime, 1 AS NewArrival FROM DalbebexItem INNER JOIN UnSendItem ON DalbebexItem.ID = UnSendItem.GoodID WHERE (DalbebexItem.Price < 1000000000) AND (UnSendItem.[Off] = 0) AND (UnSendItem.ScaleID = @ScaleID)) AS Query"
                         Else
-                            ItemStr = "SELECT PluDesc, BLCNO, ItemCode, Name, Price, Type, Section, F1F2, LFMT, BCDF, UBCD, VATNO, CAST(TARE AS int) AS TARE, ExpireDate, Txt07, Txt08, Txt09, SaleDay, SaleTime, PackDay, PackTime, NewArrival FROM (SELECT TOP 100 PERCENT DalbebexItem.PluDesc, CASE WHEN LEN(DalbebexItem.code) < 13 THEN SUBSTRING(N'0000000000000', 1, 13 - LEN(DalbebexItem.Code)) + DalbebexItem.Code ELSE SUBSTRING(DalbebexItem.Code, 1, 13) END AS BLCNO, SUBSTRING(N'0000000000000', 1, 5 - LEN(DalbebexItem.ItemCode)) + DalbebexItem.ItemCode AS ItemCode, DalbebexItem.[Desc] AS Name, DalbebexItem.Price, DalbebexItem.Units AS Type, DalbebexItem.Section, DalbebexItem.F1F2, DalbebexItem.LFMT, DalbebexItem.BCDF, DalbebexItem.UBCD, DalbebexItem.VATNO, DalbebexItem.TARE, DalbebexItem.ExpireDate, DalbebexItem.Txt07, DalbebexItem.Txt08, DalbebexItem.Txt09, ABS(DalbebexItem.SaleDay) AS SaleDay, ABS(DalbebexItem.SaleTime) AS SaleTime, ABS(DalbebexItem.PackDay) AS PackDay, ABS(DalbebexItem.PackTime) AS PackTime, 1 AS NewArrival FROM DalbebexItem INNER JOIN UnSendItem ON DalbebexItem.ID = UnSendItem.GoodID WHERE (DalbebexItem.Price < 10000000) AND (UnSendItem.[Off] = 0) AND (UnSendItem.ScaleID = @ScaleID)) AS Query"
+                            ItemStr = "SELECT PluDesc, BLCNO, ItemCode, Name, Price, Type, Section, F1F2, LFMT, BCDF, UBCD, VATNO, CAST(TARE AS int) AS TARE, ExpireDate, Txt07, Txt08, Txt09, SaleDay, SaleTime, PackDay, PackTime, NewArrival FROM (SELECT TOP 100 PERCENT DalbebexItem.PluDesc, CASE WHEN LEN(DalbebexItem.code) < 13 THEN SUBSTRING(N'0000000000000', 1, 13 - LEN(DalbebexItem.Code)) + DalbebexItem.Code ELSE SUBSTRING(DalbebexItem.Code, 1, 13) END AS BLCNO, SUBSTRING(N'0000000000000', 1, 5 - LEN(DalbebexItem.ItemCode)) + DalbebexItem.ItemCode AS ItemCode, DalbebexItem.[Desc] AS Name, DalbebexItem.Price, DalbebexItem.Units AS Type, DalbebexItem.Section, DalbebexItem.F1F2, DalbebexItem.LFMT, DalbebexItem.BCDF, DalbebexItem.UBCD, DalbebexItem.VATNO, DalbebexItem.TARE, DalbebexItem.ExpireDate, DalbebexItem.Txt07, DalbebexItem.Txt08, DalbebexItem.Txt09, ABS(DalbebexItem.SaleDay) AS SaleDay, ABS(DalbebexItem.SaleTime) AS SaleTime, ABS(DalbebexItem.PackDay) AS PackDay, ABS(DalbebexItem.PackTime) AS PackTime, 1 AS NewArrival FROM DalbebexItem INNER JOIN UnSendItem ON DalbebexItem.ID = UnSendItem.GoodID WHERE (DalbebexItem.Price < 100000000) AND (UnSendItem.[Off] = 0) AND (UnSendItem.ScaleID = @ScaleID)) AS Query"
                         End If
                         Dim DaItems As New SqlDataAdapter(ItemStr, ConItem)
                         DaItems.SelectCommand.Parameters.AddWithValue("@ScaleID", RowScale2("ID"))
@@ -841,11 +839,15 @@ ByVal e As System.Timers.ElapsedEventArgs)
         ATimer.Interval = 60000
         ATimer.Enabled = True
         Exit Sub
-' On the error exit the timer is re-armed the same way, so one failing tick never stops the
-' service.
+'' On the error exit the timer is re-armed the same way, so one failing tick never stops the
+' service. The sales timer, turned off around the model 3 sends, is turned back on, and the
+' connections are closed.
 L0:
         ATimer.Interval = 60000
         ATimer.Enabled = True
+        ATimer2.Enabled = True
+        ConItem.Close()
+        ConScale.Close()
     End Sub
 
 End Class

@@ -19,6 +19,7 @@ Partial Public Class LanmeVan
 
     Private Sub OnTimer2(ByVal sender As Object, ByVal e As ElapsedEventArgs)
         ATimer2.Enabled = False
+        Dim dConn As New SqlClient.SqlConnection(ConStr)
         Try
             Dim i As Integer = 0
             Dim Er As Integer = 0
@@ -32,7 +33,6 @@ Partial Public Class LanmeVan
             Dim ItemCode As String = String.Empty
             Dim RecID As String = "0"
             Dim Transactions As String = String.Empty
-            Dim dConn As New SqlClient.SqlConnection(ConStr)
             dConn.Open()
             Dim dComm As New SqlClient.SqlCommand("SELECT * FROM DalbebexScale WHERE ([Off] = 0) AND (Model = 3) AND (Active = 1)", dConn)
             Dim oReader As SqlClient.SqlDataReader = dComm.ExecuteReader()
@@ -179,6 +179,8 @@ Partial Public Class LanmeVan
             End If
         Catch ex As Exception
         End Try
+        ' Closing the connection also closes a reader left open by an early exit or an error.
+        dConn.Close()
 
         ATimer2.Enabled = True
     End Sub
@@ -191,9 +193,9 @@ Partial Public Class LanmeVan
 
     Private Sub OnTimer3(ByVal sender As Object, ByVal e As ElapsedEventArgs)
         ATimer3.Enabled = False
+        Dim dConn As New SqlClient.SqlConnection(ConStr)
         Try
 
-            Dim dConn As New SqlClient.SqlConnection(ConStr)
             Dim IsOnline As Integer = 0
             Using scaleTable As New DataTable
                 Using scaleCommand As New SqlClient.SqlCommand("SELECT * FROM DalbebexScale WHERE ([Off] = 0)", dConn)
@@ -234,6 +236,7 @@ Partial Public Class LanmeVan
         Catch ex As Exception
             If ATimer3.Enabled = False Then ATimer3.Enabled = True
         End Try
+        dConn.Close()
         ATimer3.Enabled = True
     End Sub
 

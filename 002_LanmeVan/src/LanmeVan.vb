@@ -317,7 +317,7 @@ ByVal pathLogs As String) As Integer
         ' link.
         Dim sSQL2 As String = "SELECT * FROM (SELECT TOP 100 PERCENT DalbebexItem.PluDesc AS Code, CASE WHEN LEN(DalbebexItem.code) < 13 THEN SUBSTRING(N'0000000000000', 1, 13 - LEN(DalbebexItem.Code)) + DalbebexItem.Code ELSE SUBSTRING(DalbebexItem.Code, 1, 13) END AS BarCode, ISNULL(DalbebexItemScale.[Function] + 1, 0) AS DirectKey, DalbebexItem.Price, DalbebexItem.[Desc] AS Name, DalbebexItem.Units AS Type, DalbebexItem.Section, DalbebexItem.NewArrival, ISNULL(DalbebexItemScale.ScaleGroup, '') AS Cat FROM DalbebexItem LEFT OUTER JOIN DalbebexItemScale ON DalbebexItem.ID = DalbebexItemScale.ItemID WHERE (DalbebexItem.PluDesc > 0) AND (DalbebexItem.NewArrival = 1)) Query"
 
-        Dim sSQL3 As String = "SELECT MasterAddress AS ExMasterAddress, IpAddress AS ExIpAddress, ReceptionPortRx AS ExReceptionPortRx, SendPortTx AS ExSendPortTx, ScaleGroup FROM DalbebexScale WHERE ([Off] = 0) AND (Model < 2)"
+        Dim sSQL3 As String = "SELECT MasterAddress AS ExMasterAddress, IpAddress AS ExIpAddress, ReceptionPortRx AS ExReceptionPortRx, SendPortTx AS ExSendPortTx, ScaleGroup, Model FROM DalbebexScale WHERE ([Off] = 0) AND (Model < 2)"
         Dim sSQL4 As String = "SELECT * FROM DalbebexSection"
 
         Dim da1 As New System.Data.SqlClient.SqlDataAdapter(sSQL1, conn)
@@ -371,24 +371,23 @@ ByVal pathLogs As String) As Integer
                     ipAddress = Convert.ToString(dr("IpAddress"))
                 End If
                 Int32.TryParse(Convert.ToString(dr("ReceptionPortRx")), portRx)
-
-                If (Not String.IsNullOrEmpty(Convert.ToString(dr("Model")))) Then
-                    If (Convert.ToString(dr("Model")) = "0") Then
-                        model = MODEL500RANGE
-                    Else
-                        model = MODELLSERIES
-                    End If
-                End If
             Else
-                ' The ExportScales query selects no Model, so model stays as MODEL500RANGE or as
-                ' the last value it was given. For "Scales" rows portTx is never read and stays
-                ' 3001.
+                ' For "Scales" rows portTx is never read and stays 3001.
                 Int32.TryParse(Convert.ToString(dr("ExMasterAddress")), masAdd)
                 If (Not String.IsNullOrEmpty(Convert.ToString(dr("ExIpAddress")))) Then
                     ipAddress = Convert.ToString(dr("ExIpAddress"))
                 End If
                 Int32.TryParse(Convert.ToString(dr("ExReceptionPortRx")), portRx)
                 Int32.TryParse(Convert.ToString(dr("ExSendPortTx")), portTx)
+            End If
+
+            ' Both queries select Model.
+            If (Not String.IsNullOrEmpty(Convert.ToString(dr("Model")))) Then
+                If (Convert.ToString(dr("Model")) = "0") Then
+                    model = MODEL500RANGE
+                Else
+                    model = MODELLSERIES
+                End If
             End If
 
             oScale = New DalbebexScale(masAdd, ipAddress, portTx, portRx, model, protocol,

@@ -70,13 +70,15 @@ Public Class Model2Tests
     Public Sub InactiveScaleGetsTheQueueOnceActive()
         Dim Service As TestService = StartWithScale("2", "127.0.0.11", 2, False, WithFolder:=False)
         AddItem(12, "Apple", 1250, 0, 0)
+        ' The resend keeps the first pass's price ceiling.
+        AddItem(13, "Melon", 50000000, 0, 0)
         Service.Tick("OnTimer")
-        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM UnSendItem WHERE (Model = 2) AND ([Off] = 0)"))
+        Assert.Equal(2, Scalar("SELECT COUNT(*) FROM UnSendItem WHERE (Model = 2) AND ([Off] = 0)"))
 
         Exec("UPDATE DalbebexScale SET Active = 1")
         Dim Frames = Listen("127.0.0.11")
         Service.Tick("OnTimer")
-        Assert.Equal(3, Frames.Result.Count)
+        Assert.Equal(4, Frames.Result.Count)
         Assert.Equal(0, Scalar("SELECT COUNT(*) FROM UnSendItem WHERE ([Off] = 0)"))
     End Sub
 
@@ -87,6 +89,17 @@ Public Class Model2Tests
         Service.Tick("OnTimer")
         Assert.Equal(1, Scalar("SELECT COUNT(*) FROM DalbebexItem WHERE (NewArrival = 1)"))
         Assert.Equal("", Scalar("SELECT SendResult FROM DalbebexScale"))
+    End Sub
+
+    <Fact>
+    Public Sub FailedModel0ScaleKeepsTheItemsFlaggedAfterAModel2Send()
+        Dim Service As TestService = StartWithScale("5", "127.0.0.14", 2, True, WithFolder:=False)
+        AddScale("6", "127.0.1.14", 0, True)
+        AddItem(12, "Apple", 1250, 0, 0)
+        Dim Frames = Listen("127.0.0.14")
+        Service.Tick("OnTimer")
+        Assert.Equal(3, Frames.Result.Count)
+        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM DalbebexItem WHERE (NewArrival = 1)"))
     End Sub
 
     <Fact>

@@ -34,6 +34,17 @@ Public Class Model3Tests
             "{""idplu"":13,""wtunit"":1,""wgtqty"":1000,""slamt"":990,""slprc"":990}]}]}")
     End Sub
 
+    ''' <summary>Runs Action with PATH set to Value, then puts PATH back.</summary>
+    Private Shared Sub WithPath(ByVal Value As String, ByVal Action As Action)
+        Dim Saved As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", Value)
+        Try
+            Action()
+        Finally
+            Environment.SetEnvironmentVariable("PATH", Saved)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub TickSendsItemsAndTheScaleHoldsThem()
         Dim Service As TestService = StartWithScale("1", "127.0.3.1", 3, True)
@@ -57,8 +68,10 @@ Public Class Model3Tests
         Assert.Contains(" 2 ", Scalar("SELECT LogDesc FROM DalbebexLog WHERE (ScaleID = @p0) AND (Type = 1)", ScaleID("127.0.3.1")))
         Assert.Equal(0, Scalar("SELECT COUNT(*) FROM DalbebexItem WHERE (NewArrival = 1)"))
 
-        ' The driver reads back what the scale holds.
+        ' The driver reads back what the scale holds, whatever the working directory.
+        Environment.CurrentDirectory = Path.GetTempPath()
         Dim OnePlu As JArray = JObject.Parse(Service.dllutil.getSinglePlu("127.0.3.1", 13))("plus")
+        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
         Assert.Equal("Pear", CStr(OnePlu.Single()("name")))
     End Sub
 
@@ -69,6 +82,65 @@ Public Class Model3Tests
         Service.Tick("OnTimer")
         Assert.Equal("0x1", Scalar("SELECT SendResult FROM DalbebexScale"))
         Assert.Contains("ارسال نشد", Scalar("SELECT LogDesc FROM DalbebexLog WHERE (ScaleID = @p0)", ScaleID("127.0.3.2")))
+        Assert.Equal(2, Scalar("SELECT COUNT(*) FROM DalbebexItem WHERE (NewArrival = 1)"))
+    End Sub
+
+    <Fact>
+    Public Sub DriverThatCannotStartKeepsTheItemsFlaggedAndTheSalesTimerOn()
+        Dim Service As TestService = StartWithScale("6", "127.0.3.6", 3, True)
+        AddItems()
+        WithPath("/usr/bin:/bin", Sub() Assert.Contains("ATimer2", Service.Tick("OnTimer")))
+        Assert.Equal(2, Scalar("SELECT COUNT(*) FROM DalbebexItem WHERE (NewArrival = 1)"))
+        Assert.Equal("", Scalar("SELECT SendResult FROM DalbebexScale"))
+    End Sub
+
+    <Fact>
+    Public Sub DriverErrorWithoutAReadableCodeIsAnError()
+        Dim Service As TestService = StartService()
+        Dim Fake As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString)).FullName
+        For Each Output As String In {"error: no answer from 127.0.3.20", "error: 20ab1"}
+            File.WriteAllText(Path.Combine(Fake, "cmd.exe"), "#!/bin/sh" & vbLf & "read line" & vbLf & "echo '" & Output & "'" & vbLf)
+            Process.Start("chmod", "+x " & Path.Combine(Fake, "cmd.exe")).WaitForExit()
+            WithPath(Fake & ":" & Environment.GetEnvironmentVariable("PATH"),
+                     Sub()
+                         Assert.Equal("0x0", Service.dllutil.SendPlus("127.0.3.20", "plus.json"))
+                         Assert.Equal("0x0", Service.dllutil.GetTransactions("127.0.3.20", "trans_text.json"))
+                     End Sub)
+        Next
+        Directory.Delete(Fake, True)
+    End Sub
+
+    <Fact>
+    Public Sub ItemsOfAModel2GroupDoNotGateTheModel3Send()
+        StartService()
+        Exec("INSERT INTO FactSetting (PcIP, RlsType, AllItemS) VALUES (@p0, 1, 0)", "127.0.0.1")
+        Dim Service As TestService = StartWithScale("8", "127.0.3.8", 3, True)
+        AddScale("9", "127.0.3.9", 2, True)
+        Exec("UPDATE DalbebexScale SET ScaleGroup = Model")
+        AddItems()
+        Exec("INSERT INTO DalbebexItemScale (ItemID, ScaleGroup) SELECT ID, 3 FROM DalbebexItem")
+        Service.Tick("OnTimer")
+        Assert.Equal(2, StoredPlus("127.0.3.8").Count)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionsGoBackToThePool()
+        Dim Service As TestService = StartService()
+        Dim OneConnection As String = Db.ConStr & ";Max Pool Size=1;Connect Timeout=2"
+        Service.SetField("ConStr", OneConnection)
+        AddItems()
+        For Each Pass As Integer In {1, 2}
+            Dim Batch As String = Service.dllutil.extractFromDB(OneConnection, "SELECT PluDesc AS PLUNO FROM DalbebexItem")
+            Assert.StartsWith("{""plus"":", File.ReadAllText(Global.LanmeVan.Globals.myAssemblyPath & Batch))
+        Next
+        ' A sales tick without a model 3 scale, then one whose transaction lacks its fields.
+        Service.Tick("OnTimer2")
+        File.WriteAllText(Path.Combine(Folder("127.0.3.7"), "transactions.json"), "{""txns"":[{""id"":1,""dts"":[{""idplu"":12}]}]}")
+        AddScale("7", "127.0.3.7", 3, True)
+        Service.Tick("OnTimer2")
+        AddTransactions("127.0.3.7")
+        Service.Tick("OnTimer2")
+        Assert.Equal(2, Scalar("SELECT COUNT(*) FROM DalbebexSale"))
     End Sub
 
     <Fact>

@@ -24,16 +24,21 @@ Public Class TestService
         OnStop()
     End Sub
 
-    Public Sub Tick(ByVal Handler As String)
+    ''' <summary>Runs one tick and returns the names of the timers it left armed.</summary>
+    Public Function Tick(ByVal Handler As String) As List(Of String)
         GetType(Global.LanmeVan.LanmeVan).GetMethod(Handler, Members).Invoke(Me, New Object() {Nothing, Nothing})
-        HoldTimers()
-    End Sub
+        Return HoldTimers()
+    End Function
 
-    Private Sub HoldTimers()
+    Private Function HoldTimers() As List(Of String)
+        Dim Armed As New List(Of String)
         For Each Name As String In {"ATimer", "ATimer2", "ATimer3"}
-            CType(Field(Name), System.Timers.Timer).Stop()
+            Dim Timer As System.Timers.Timer = Field(Name)
+            If Timer.Enabled Then Armed.Add(Name)
+            Timer.Stop()
         Next
-    End Sub
+        Return Armed
+    End Function
 
     Public Function Field(ByVal Name As String) As Object
         Return GetType(Global.LanmeVan.LanmeVan).GetField(Name, Members).GetValue(Me)

@@ -147,6 +147,7 @@ Public Class scaledll
             totalresult = generateBatchFile(ex.Message)
 
         End Try
+        If conn IsNot Nothing Then conn.Close()
 
 
         Return totalresult
@@ -174,7 +175,8 @@ Public Class scaledll
 
         If ris.Contains("error") AndAlso ris.Contains("20") Then
             Dim offset As Integer = ris.LastIndexOf("20")
-            Dim code As Integer = Convert.ToInt32(ris.Substring(offset, 5).Substring(2))
+            Dim code As Integer = 0
+            Integer.TryParse(Mid(ris, offset + 3, 3), code)
             Return "0x" & code.ToString("X")
         Else
             Return "0x06"
@@ -203,7 +205,8 @@ Public Class scaledll
 
         If ris.Contains("error") AndAlso ris.Contains("20") Then
             Dim offset As Integer = ris.LastIndexOf("20")
-            Dim code As Integer = Convert.ToInt32(ris.Substring(offset, 5).Substring(2))
+            Dim code As Integer = 0
+            Integer.TryParse(Mid(ris, offset + 3, 3), code)
             Return "0x" & code.ToString("X")
         Else
             Return "0x06"
@@ -227,7 +230,7 @@ Public Class scaledll
 
         RunCmd2(driverexe, generateBatchFile(input))
 
-        Return File.ReadAllText(filename, coding)
+        Return File.ReadAllText(myAssemblyPath & filename, coding)
 
     End Function
 
@@ -257,11 +260,11 @@ Public Class scaledll
     Private Function generateBatchFile(bytes As Byte()) As String
 
         Dim filename As String = getFileName()
-        Dim fs1 As New FileStream(filename, FileMode.Create, FileAccess.Write)
+        Dim fs1 As New FileStream(myAssemblyPath & filename, FileMode.Create, FileAccess.Write)
 
         Dim sw As New StreamWriter(fs1, coding)
         Try
-            sw.Write(CObj(bytes))
+            fs1.Write(bytes, 0, bytes.Length)
         Catch ex As Exception
 
         End Try
@@ -306,6 +309,7 @@ Public Class scaledll
             End Using
         Catch ex As Exception
             resultOutput = ex.Message
+            Throw
         End Try
         Return output
     End Function
