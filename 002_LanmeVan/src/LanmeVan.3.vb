@@ -839,7 +839,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
         ATimer.Interval = 60000
         ATimer.Enabled = True
         Exit Sub
-'' On the error exit the timer is re-armed the same way, so one failing tick never stops the
+' On the error exit the timer is re-armed the same way, so one failing tick never stops the
 ' service. The sales timer, turned off around the model 3 sends, is turned back on, and the
 ' connections are closed.
 L0:
