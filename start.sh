@@ -7,7 +7,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 run=$PWD/run
-out=$PWD/002_LanmeVan/src/bin/Debug/net48
+out=$PWD/LanmeVan/src/bin/Debug/net48
 if [ "${1:-}" = stop ]; then
     service=$(cat "$run/lanmevan.lock")
     kill "$service" || true

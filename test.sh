@@ -6,8 +6,8 @@ cd "$(dirname "$0")"
 export MONO_IOMAP=all
 dotnet build LanmeVan.sln
 work=$(mktemp -d)
-gcc -shared -fPIC -o 002_LanmeVan/tests/bin/Debug/net48/Dibalscop.dll stubs/Dibalscop/Dibalscop.c
-cp stubs/Model3/dbsapidemo.exe 002_LanmeVan/tests/bin/Debug/net48/
+gcc -shared -fPIC -o LanmeVan/tests/bin/Debug/net48/Dibalscop.dll stubs/Dibalscop/Dibalscop.c
+cp stubs/Model3/dbsapidemo.exe LanmeVan/tests/bin/Debug/net48/
 export PATH=$PWD/stubs/Model3:$PATH
 export SCALES_DIR=$work/scales
 mkdir -p "$SCALES_DIR"
