@@ -1,4 +1,3 @@
-Imports Saba_A
 Imports System.Threading
 Imports Newtonsoft.Json.Linq
 Imports Newtonsoft.Json

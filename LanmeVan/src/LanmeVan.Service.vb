@@ -8,14 +8,11 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports System.Runtime.InteropServices
 Imports System.Math
-Imports SubanSave
 Imports System.Management
 Imports System.Security.Cryptography
 
 Partial Public Class LanmeVan
     Inherits System.ServiceProcess.ServiceBase
-
-    'Required by the Component Designer
 
     Private Sub OnTimer2(ByVal sender As Object, ByVal e As ElapsedEventArgs)
         ATimer2.Enabled = False

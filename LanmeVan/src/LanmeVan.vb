@@ -3,9 +3,6 @@ Imports System.Threading
 Imports LanmeVan.dbscaledll
 Imports System.Timers
 Imports System.Net
-Imports Cyvelin_A.Common
-Imports Cyvelin_A.Logic
-Imports Cyvelin_A.Helper
 Imports System.Text
 Imports System.Runtime.InteropServices
 Imports System.Management
