@@ -17,8 +17,6 @@ Partial Public Class LanmeVan
 
         Dim ret As String
 
-        ret = System.Text.Encoding.Default.GetString(msgBytes)
-
         ' The code page comes from the current thread's culture, so the same bytes can decode
         ' differently on threads with different cultures.
         ret = System.Text.Encoding.GetEncoding(System.Threading.Thread.CurrentThread.CurrentCulture.TextInfo.ANSICodePage).GetString(msgBytes)

@@ -23,27 +23,16 @@ ByVal e As System.Timers.ElapsedEventArgs)
         ' Any runtime error jumps to L0, which only re-arms the timer. The rest of the tick is
         ' skipped, and everything still flagged new is tried again a minute later.
         On Error GoTo L0
-        Dim PriceMul As Double = 0
         Dim ItemCount As Integer = 0
         Dim NewItemCount As Integer = 0
         Dim ItemList As New List(Of Saba.PluItem)
-        Dim QueryItem As String = String.Empty
         Dim SendOK As Long = 0
         Dim SendCount As Long = 0
-        Dim ExpireA As Integer = 0
         Dim SendPO As String = String.Empty
         Dim ConItem As New SqlConnection(ConStr)
         Dim ConScale As New SqlConnection(ConStr)
         Dim ScaleStr As String = String.Empty
         Dim ItemStr As String = String.Empty
-        Dim ItemS As String = ""
-        Dim ItemVal As String = "0"
-
-        If RlsType Then
-            PriceMul = 10000000
-        Else
-            PriceMul = 100000000
-        End If
 
         ' Without a licence nothing is read or sent, but the timer is still re-armed.
         If ISLicenced Then
@@ -200,7 +189,6 @@ ByVal e As System.Timers.ElapsedEventArgs)
 
                             Dim rgs2(ds.Tables("Items").Rows.Count * 3 - 1) As DalbebexRegister
 
-                            Dim CheckArg2 As String = String.Empty
                             rgs2 = GetRegister2()
                             Dim ptr22 As IntPtr = RegistersSend(scales, scales.Length, rgs2, rgs2.Length, 0, 0)
                             ' After an OK item send, the text send's reply decides the logged
@@ -638,7 +626,6 @@ ByVal e As System.Timers.ElapsedEventArgs)
                         DaItems2.Fill(ds, "Items")
 
                         Dim rgs2(ds.Tables("Items").Rows.Count * 3 - 1) As DalbebexRegister
-                        Dim CheckArg2 As String = String.Empty
                         rgs2 = GetRegister2()
                         Dim ptr231 As IntPtr = RegistersSend(scales, scales.Length, rgs2, rgs2.Length, 0, 0)
                         If CheckArg = "OK" Then CheckArg = Marshal.PtrToStringAnsi(ptr231)

@@ -19,7 +19,6 @@ Partial Public Class LanmeVan
         Dim dConn As New SqlClient.SqlConnection(ConStr)
         Try
             Dim i As Integer = 0
-            Dim Er As Integer = 0
             Dim t As Integer = 0
             Dim SaleDate As String
             Dim Commands As String = ""
@@ -45,7 +44,6 @@ Partial Public Class LanmeVan
                             scaleAdapter.Fill(scaleTable)
                         End Using
                     End Using
-                    Er = scaleTable.Rows.Count.ToString
                     For Each scaleRow As DataRow In scaleTable.Rows
                         Dim sComm = New SqlClient.SqlCommand("SELECT COUNT(0) AS IDRec FROM DalbebexSale WHERE (SUBSTRING(TotalBytes, 1, 8) = N'Cyvelin:') AND (ScaleNo = @ScaleNo)", dConn)
                         sComm.Parameters.AddWithValue("@ScaleNo", scaleRow("MasterAddress"))

@@ -74,7 +74,6 @@ ByVal pathLogs As String) As Integer
     ''' </summary>
     Private Sub DataLoad()
         Dim conn As SqlConnection
-        Dim sSQL As String = ""
         conn = New SqlConnection(ConStr)
         ' Every statement checks sysobjects or syscolumns first, so running this again on an
         ' existing database changes nothing.

@@ -92,7 +92,6 @@ Public Class scaledll
         Dim tempQuery = "Select * from (" & Query & ") Query"
 
         Dim totalresult As String = "-1"
-        Dim rowdata As New Hashtable
 
         plulist = New List(Of pludata)
         Dim cmdq As SqlCommand
@@ -116,7 +115,6 @@ Public Class scaledll
 
                 While (drq.Read())
 
-                    rowdata = New Hashtable
                     Dim id As String = drq("PLUNO").ToString()
                     Dim pludata As New pludata
 
@@ -241,7 +239,6 @@ Public Class scaledll
         Dim filename As String = getFileName()
         Dim fs1 As New FileStream(myAssemblyPath & filename, FileMode.Create, FileAccess.Write)
 
-        Dim byData As Byte() = Encoding.Default.GetBytes("نارنگی")
         Dim sw As New StreamWriter(fs1, coding)
 
         For Each line As String In content.Split("#"c)
@@ -277,7 +274,6 @@ Public Class scaledll
     End Function
 
     Private Function getFileName() As String
-        Dim g As Guid
         Return "Temp\" & Guid.NewGuid.ToString
 
 
@@ -287,8 +283,6 @@ Public Class scaledll
 
 
     Private Function RunCmd2(cmdExe As String, cmdStr As String) As String
-        Dim output As String = ""
-
         Try
             Using myProcess As New Process()
                 myProcess.StartInfo.FileName = "cmd.exe"
@@ -311,7 +305,6 @@ Public Class scaledll
             resultOutput = ex.Message
             Throw
         End Try
-        Return output
     End Function
 
 
