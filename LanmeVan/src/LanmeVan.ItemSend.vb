@@ -84,7 +84,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                         End Using
                         ' SendCount starts as the number of active model 0/1 scales. Each scale
                         ' whose reply is exactly "OK" adds one to SendOK.
-                        SendCount = TbScale1.Rows.Count.ToString
+                        SendCount = TbScale1.Rows.Count
                         Dim CmdUnSScale1 As New SqlCommand("SELECT * FROM DalbebexScale WHERE ([Off] = 0) AND (Model < 2) AND (Active = 0)", ConScale)
                         ConScale.Open()
                         Dim RdrUnSScale1 As SqlDataReader = CmdUnSScale1.ExecuteReader
@@ -361,35 +361,35 @@ ByVal e As System.Timers.ElapsedEventArgs)
                         ItemCount = ds.Tables("Items").Rows.Count
                         For Each RowItem As DataRow In ds.Tables("Items").Rows
                             Dim NewPlus As New Saba.PluItem
-                            NewPlus.PLUNO = Convert.ToString(RowItem("PluDesc").ToString)
-                            NewPlus.ITEMCODE = Convert.ToString(RowItem("ItemCode").ToString)
-                            NewPlus.BLCNO = Convert.ToString(RowItem("BLCNO").ToString)
-                            NewPlus.PLUNAME = WriteInput2(Convert.ToString(RowItem("Name").ToString))
+                            NewPlus.PLUNO = RowItem("PluDesc").ToString
+                            NewPlus.ITEMCODE = RowItem("ItemCode").ToString
+                            NewPlus.BLCNO = RowItem("BLCNO").ToString
+                            NewPlus.PLUNAME = WriteInput2(RowItem("Name").ToString)
                             ' STATUS comes from the query's Type column: DalbebexItem.Status when
                             ' nonzero, else 124 for Units 0 and 125 otherwise. A value outside the
                             ' Int16 range makes Convert.ToInt16 throw, and the tick goes to L0.
                             NewPlus.STATUS = Convert.ToInt16(RowItem("Type").ToString)
-                            NewPlus.SLPRC = Convert.ToString(RowItem("Price").ToString)
-                            NewPlus.GRPNO = Convert.ToString(RowItem("Section").ToString)
-                            NewPlus.F1F2 = Convert.ToString(RowItem("F1F2").ToString)
+                            NewPlus.SLPRC = RowItem("Price").ToString
+                            NewPlus.GRPNO = RowItem("Section").ToString
+                            NewPlus.F1F2 = RowItem("F1F2").ToString
                             NewPlus.WTUNIT = 0
                             NewPlus.BCDTYP = 0
-                            NewPlus.LFMT = Convert.ToString(RowItem("LFMT").ToString)
-                            NewPlus.VDAY = Convert.ToString(RowItem("ExpireDate").ToString)
-                            NewPlus.TARE = Convert.ToString(RowItem("Tare").ToString)
+                            NewPlus.LFMT = RowItem("LFMT").ToString
+                            NewPlus.VDAY = RowItem("ExpireDate").ToString
+                            NewPlus.TARE = RowItem("Tare").ToString
                             NewPlus.QTY = 1
                             NewPlus.TAGNO = 0
                             NewPlus.PLUFONT = 1
                             NewPlus.DSCFONT = 1
-                            NewPlus.INGRE = WriteInput2(Convert.ToString(RowItem("Txt07").ToString))
-                            NewPlus.NQTY = WriteInput2(Convert.ToString(RowItem("Txt08").ToString))
-                            NewPlus.DSC = WriteInput2(Convert.ToString(RowItem("Txt09").ToString))
+                            NewPlus.INGRE = WriteInput2(RowItem("Txt07").ToString)
+                            NewPlus.NQTY = WriteInput2(RowItem("Txt08").ToString)
+                            NewPlus.DSC = WriteInput2(RowItem("Txt09").ToString)
                             NewPlus.INGREFONT = 1
-                            NewPlus.TXNO = Convert.ToString(RowItem("VatNo").ToString)
-                            NewPlus.PDAY = Convert.ToString(RowItem("SaleDay").ToString)
-                            NewPlus.PTIM = Convert.ToString(RowItem("SaleTime").ToString)
-                            NewPlus.SDAY = Convert.ToString(RowItem("PackDay").ToString)
-                            NewPlus.STIM = Convert.ToString(RowItem("PackTime").ToString)
+                            NewPlus.TXNO = RowItem("VatNo").ToString
+                            NewPlus.PDAY = RowItem("SaleDay").ToString
+                            NewPlus.PTIM = RowItem("SaleTime").ToString
+                            NewPlus.SDAY = RowItem("PackDay").ToString
+                            NewPlus.STIM = RowItem("PackTime").ToString
                             '------------------------------------------add--------------------------------------------------
                             ItemList.Add(NewPlus)
                             ' Each item adds an 8 ms pause on the timer thread, so 500 items hold
@@ -402,7 +402,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                             ' No reply is read from this send. The scale is marked 'OK' and
                             ' counted whenever the call returns, while an exception goes to L0.
                             ' ItemList is cleared afterwards so the next scale starts empty.
-                            Saba.Socket.sendPlusToScale(Convert.ToString(RowScale2("IpAddress").ToString), ItemList)
+                            Saba.Socket.sendPlusToScale(RowScale2("IpAddress").ToString, ItemList)
                             ItemList.Clear()
                             ' ItemCount here is this scale's row count, so a scale with no items
                             ' writes no log.
@@ -491,9 +491,9 @@ ByVal e As System.Timers.ElapsedEventArgs)
                                     ' Server's default null handling, a NULL in any of Txt05 to
                                     ' Txt10 makes the whole DESCRIP NULL. Unlike models 0 and 1,
                                     ' there is no PluDesc or price filter.
-                                    ScaleStr = "SELECT DalbebexItem.PluDesc AS PLUNO, DalbebexItem.ItemCode AS ITEMCODE, DalbebexItem.[Desc] AS PLUNAME, DalbebexItem.Units AS WTUNIT, CONVERT(int, DalbebexItem.Price / 10) AS SLPRC, CAST(DalbebexItem.LFMT AS int) AS LFMT, DalbebexItem.Section AS GRPNO, DalbebexItem.F1F2, DalbebexItem.Units + 124 AS STATUS, DalbebexItem.UBCD AS BCDUFD, CAST(DalbebexItem.BCDF AS int) AS BCDFMT, 0 AS MAXSLPRC, 0 AS BCDXFLAG, CAST(DalbebexItem.TARE AS int) AS TARE, 0 AS PREPK, DalbebexItem.ExpireDate AS VALIDDAY, CAST(ABS(DalbebexItem.SaleDay) AS int) AS SALEDAY, CAST(ABS(DalbebexItem.SaleTime) AS int) AS SALETIME, CAST(ABS(DalbebexItem.PackDay) AS int) AS PACKEDDAY, CAST(ABS(DalbebexItem.PackTime) AS int) AS PACKEDTIME, DalbebexItem.Code AS EAN, DalbebexItem.Txt02 AS BRAND, DalbebexItem.Txt01 AS PRODADD, DalbebexItem.Txt05 + '\\n' + DalbebexItem.Txt06 + '\\n' + DalbebexItem.Txt07 + '\\n' + DalbebexItem.Txt08 + '\\n' + DalbebexItem.Txt09 + '\\n' + DalbebexItem.Txt10 AS DESCRIP, DalbebexItem.Txt03 AS DESCPRE, DalbebexItem.Txt04 AS DESCSUF FROM DalbebexItem INNER JOIN DalbebexItemScale ON DalbebexItem.ID = DalbebexItemScale.ItemID WHERE (DalbebexItem.NewArrival = 1) AND (DalbebexItemScale.ScaleGroup = " + Convert.ToString(RowScale2("ScaleGroup").ToString) + ")"
+                                    ScaleStr = "SELECT DalbebexItem.PluDesc AS PLUNO, DalbebexItem.ItemCode AS ITEMCODE, DalbebexItem.[Desc] AS PLUNAME, DalbebexItem.Units AS WTUNIT, CONVERT(int, DalbebexItem.Price / 10) AS SLPRC, CAST(DalbebexItem.LFMT AS int) AS LFMT, DalbebexItem.Section AS GRPNO, DalbebexItem.F1F2, DalbebexItem.Units + 124 AS STATUS, DalbebexItem.UBCD AS BCDUFD, CAST(DalbebexItem.BCDF AS int) AS BCDFMT, 0 AS MAXSLPRC, 0 AS BCDXFLAG, CAST(DalbebexItem.TARE AS int) AS TARE, 0 AS PREPK, DalbebexItem.ExpireDate AS VALIDDAY, CAST(ABS(DalbebexItem.SaleDay) AS int) AS SALEDAY, CAST(ABS(DalbebexItem.SaleTime) AS int) AS SALETIME, CAST(ABS(DalbebexItem.PackDay) AS int) AS PACKEDDAY, CAST(ABS(DalbebexItem.PackTime) AS int) AS PACKEDTIME, DalbebexItem.Code AS EAN, DalbebexItem.Txt02 AS BRAND, DalbebexItem.Txt01 AS PRODADD, DalbebexItem.Txt05 + '\\n' + DalbebexItem.Txt06 + '\\n' + DalbebexItem.Txt07 + '\\n' + DalbebexItem.Txt08 + '\\n' + DalbebexItem.Txt09 + '\\n' + DalbebexItem.Txt10 AS DESCRIP, DalbebexItem.Txt03 AS DESCPRE, DalbebexItem.Txt04 AS DESCSUF FROM DalbebexItem INNER JOIN DalbebexItemScale ON DalbebexItem.ID = DalbebexItemScale.ItemID WHERE (DalbebexItem.NewArrival = 1) AND (DalbebexItemScale.ScaleGroup = " + RowScale2("ScaleGroup").ToString + ")"
                                 Else
-                                    ScaleStr = "SELECT DalbebexItem.PluDesc AS PLUNO, DalbebexItem.ItemCode AS ITEMCODE, DalbebexItem.[Desc] AS PLUNAME, DalbebexItem.Units AS WTUNIT, CONVERT(int, DalbebexItem.Price) AS SLPRC, CAST(DalbebexItem.LFMT AS int) AS LFMT, DalbebexItem.Section AS GRPNO, DalbebexItem.F1F2, DalbebexItem.Units + 124 AS STATUS, DalbebexItem.UBCD AS BCDUFD, CAST(DalbebexItem.BCDF AS int) AS BCDFMT, 0 AS MAXSLPRC, 0 AS BCDXFLAG, CAST(DalbebexItem.TARE AS int) AS TARE, 0 AS PREPK, DalbebexItem.ExpireDate AS VALIDDAY, CAST(ABS(DalbebexItem.SaleDay) AS int) AS SALEDAY, CAST(ABS(DalbebexItem.SaleTime) AS int) AS SALETIME, CAST(ABS(DalbebexItem.PackDay) AS int) AS PACKEDDAY, CAST(ABS(DalbebexItem.PackTime) AS int) AS PACKEDTIME, DalbebexItem.Code AS EAN, DalbebexItem.Txt02 AS BRAND, DalbebexItem.Txt01 AS PRODADD, DalbebexItem.Txt05 + '\\n' + DalbebexItem.Txt06 + '\\n' + DalbebexItem.Txt07 + '\\n' + DalbebexItem.Txt08 + '\\n' + DalbebexItem.Txt09 + '\\n' + DalbebexItem.Txt10 AS DESCRIP, DalbebexItem.Txt03 AS DESCPRE, DalbebexItem.Txt04 AS DESCSUF FROM DalbebexItem INNER JOIN DalbebexItemScale ON DalbebexItem.ID = DalbebexItemScale.ItemID WHERE (DalbebexItem.NewArrival = 1) AND (DalbebexItemScale.ScaleGroup = " + Convert.ToString(RowScale2("ScaleGroup").ToString) + ")"
+                                    ScaleStr = "SELECT DalbebexItem.PluDesc AS PLUNO, DalbebexItem.ItemCode AS ITEMCODE, DalbebexItem.[Desc] AS PLUNAME, DalbebexItem.Units AS WTUNIT, CONVERT(int, DalbebexItem.Price) AS SLPRC, CAST(DalbebexItem.LFMT AS int) AS LFMT, DalbebexItem.Section AS GRPNO, DalbebexItem.F1F2, DalbebexItem.Units + 124 AS STATUS, DalbebexItem.UBCD AS BCDUFD, CAST(DalbebexItem.BCDF AS int) AS BCDFMT, 0 AS MAXSLPRC, 0 AS BCDXFLAG, CAST(DalbebexItem.TARE AS int) AS TARE, 0 AS PREPK, DalbebexItem.ExpireDate AS VALIDDAY, CAST(ABS(DalbebexItem.SaleDay) AS int) AS SALEDAY, CAST(ABS(DalbebexItem.SaleTime) AS int) AS SALETIME, CAST(ABS(DalbebexItem.PackDay) AS int) AS PACKEDDAY, CAST(ABS(DalbebexItem.PackTime) AS int) AS PACKEDTIME, DalbebexItem.Code AS EAN, DalbebexItem.Txt02 AS BRAND, DalbebexItem.Txt01 AS PRODADD, DalbebexItem.Txt05 + '\\n' + DalbebexItem.Txt06 + '\\n' + DalbebexItem.Txt07 + '\\n' + DalbebexItem.Txt08 + '\\n' + DalbebexItem.Txt09 + '\\n' + DalbebexItem.Txt10 AS DESCRIP, DalbebexItem.Txt03 AS DESCPRE, DalbebexItem.Txt04 AS DESCSUF FROM DalbebexItem INNER JOIN DalbebexItemScale ON DalbebexItem.ID = DalbebexItemScale.ItemID WHERE (DalbebexItem.NewArrival = 1) AND (DalbebexItemScale.ScaleGroup = " + RowScale2("ScaleGroup").ToString + ")"
                                 End If
                             Else
                                 If RlsType = False Then
@@ -513,7 +513,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                                 ' The reply text "0x06" counts as success and is stored as "OK".
                                 ' Any other reply is stored in SendResult as it is and logged as a
                                 ' failure.
-                                If SendPO.ToString = "0x06" Then
+                                If SendPO = "0x06" Then
                                     SendPO = "OK"
                                 End If
                                 SendCount += 1
@@ -521,7 +521,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                                     SendOK += 1
                                     Dim CmdScaleR As New Data.SqlClient.SqlCommand("BEGIN UPDATE DalbebexScale SET SendResult = @SendResult, SendPopUp = 1 WHERE (IpAddress = @IpAddress) INSERT INTO DalbebexLog (LogDesc, ScaleID, Type) VALUES (@LogDesc, @ScaleID, 1) END", ConScale)
                                     CmdScaleR.CommandType = CommandType.Text
-                                    CmdScaleR.Parameters.AddWithValue("@SendResult", SendPO.ToString)
+                                    CmdScaleR.Parameters.AddWithValue("@SendResult", SendPO)
                                     CmdScaleR.Parameters.AddWithValue("@IpAddress", RowScale2("IpAddress").ToString)
                                     CmdScaleR.Parameters.AddWithValue("@LogDesc", ". تعداد " & ItemCount & " کالا به ترازوی " & RowScale2("MasterAddress").ToString & " ارسال شد")
                                     CmdScaleR.Parameters.AddWithValue("@ScaleID", RowScale2("ID"))
@@ -530,7 +530,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                                 Else
                                     Dim CmdScaleR As New Data.SqlClient.SqlCommand("BEGIN UPDATE DalbebexScale SET SendResult = @SendResult, SendPopUp = 1 WHERE (IpAddress = @IpAddress) INSERT INTO DalbebexLog (LogDesc, ScaleID, Type) VALUES (@LogDesc, @ScaleID, 1) END", ConScale)
                                     CmdScaleR.CommandType = CommandType.Text
-                                    CmdScaleR.Parameters.AddWithValue("@SendResult", SendPO.ToString)
+                                    CmdScaleR.Parameters.AddWithValue("@SendResult", SendPO)
                                     CmdScaleR.Parameters.AddWithValue("@IpAddress", RowScale2("IpAddress").ToString)
                                     CmdScaleR.Parameters.AddWithValue("@LogDesc", ". تعداد " & ItemCount & " خطا: کالا به ترازوی " & RowScale2("MasterAddress").ToString & " ارسال نشد")
                                     CmdScaleR.Parameters.AddWithValue("@ScaleID", RowScale2("ID"))
@@ -588,7 +588,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                     End Using
                     ' SendCount and SendOK change here after the flag reset has already run, so
                     ' they no longer affect it in this tick.
-                    SendCount = TbScale1.Rows.Count.ToString
+                    SendCount = TbScale1.Rows.Count
                     For Each RowScale1 As DataRow In TbScale1.Rows
                         If RlsType = False Then
                             ' Items are read from the queue by ScaleID rather than by the new
@@ -696,44 +696,44 @@ ByVal e As System.Timers.ElapsedEventArgs)
                         For Each RowItem As DataRow In ds.Tables("Items").Rows
                             SendCount = 1
                             Dim NewPlus As New Saba.PluItem
-                            NewPlus.PLUNO = Convert.ToString(RowItem("PluDesc").ToString)
-                            NewPlus.ITEMCODE = Convert.ToString(RowItem("ItemCode").ToString)
-                            NewPlus.BLCNO = Convert.ToString(RowItem("BLCNO").ToString)
-                            NewPlus.PLUNAME = WriteInput2(Convert.ToString(RowItem("Name").ToString))
+                            NewPlus.PLUNO = RowItem("PluDesc").ToString
+                            NewPlus.ITEMCODE = RowItem("ItemCode").ToString
+                            NewPlus.BLCNO = RowItem("BLCNO").ToString
+                            NewPlus.PLUNAME = WriteInput2(RowItem("Name").ToString)
                             ' Units 0 gives STATUS 124; any other value gives 125.
                             If Convert.ToInt16(RowItem("Type").ToString) = 0 Then
                                 NewPlus.STATUS = 124
                             Else
                                 NewPlus.STATUS = 125
                             End If
-                            NewPlus.SLPRC = Convert.ToString(RowItem("Price").ToString)
-                            NewPlus.GRPNO = Convert.ToString(RowItem("Section").ToString)
-                            NewPlus.F1F2 = Convert.ToString(RowItem("F1F2").ToString)
+                            NewPlus.SLPRC = RowItem("Price").ToString
+                            NewPlus.GRPNO = RowItem("Section").ToString
+                            NewPlus.F1F2 = RowItem("F1F2").ToString
                             NewPlus.WTUNIT = 0
                             NewPlus.BCDTYP = 0
-                            NewPlus.LFMT = Convert.ToString(RowItem("LFMT").ToString)
-                            NewPlus.VDAY = Convert.ToString(RowItem("ExpireDate").ToString)
-                            NewPlus.TARE = Convert.ToString(RowItem("Tare").ToString)
+                            NewPlus.LFMT = RowItem("LFMT").ToString
+                            NewPlus.VDAY = RowItem("ExpireDate").ToString
+                            NewPlus.TARE = RowItem("Tare").ToString
                             NewPlus.QTY = 1
                             NewPlus.TAGNO = 0
                             NewPlus.PLUFONT = 1
                             NewPlus.DSCFONT = 1
-                            NewPlus.INGRE = WriteInput2(Convert.ToString(RowItem("Txt07").ToString))
-                            NewPlus.NQTY = WriteInput2(Convert.ToString(RowItem("Txt08").ToString))
-                            NewPlus.DSC = WriteInput2(Convert.ToString(RowItem("Txt09").ToString))
+                            NewPlus.INGRE = WriteInput2(RowItem("Txt07").ToString)
+                            NewPlus.NQTY = WriteInput2(RowItem("Txt08").ToString)
+                            NewPlus.DSC = WriteInput2(RowItem("Txt09").ToString)
                             NewPlus.INGREFONT = 1
-                            NewPlus.TXNO = Convert.ToString(RowItem("VatNo").ToString)
-                            NewPlus.PDAY = Convert.ToString(RowItem("SaleDay").ToString)
-                            NewPlus.PTIM = Convert.ToString(RowItem("SaleTime").ToString)
-                            NewPlus.SDAY = Convert.ToString(RowItem("PackDay").ToString)
-                            NewPlus.STIM = Convert.ToString(RowItem("PackTime").ToString)
+                            NewPlus.TXNO = RowItem("VatNo").ToString
+                            NewPlus.PDAY = RowItem("SaleDay").ToString
+                            NewPlus.PTIM = RowItem("SaleTime").ToString
+                            NewPlus.SDAY = RowItem("PackDay").ToString
+                            NewPlus.STIM = RowItem("PackTime").ToString
                             '------------------------------------------add--------------------------------------------------
                             ItemList.Add(NewPlus)
                             Threading.Thread.Sleep(8)
                         Next
 
                         If SendCount > 0 Then
-                            Saba.Socket.sendPlusToScale(Convert.ToString(RowScale2("IpAddress").ToString), ItemList)
+                            Saba.Socket.sendPlusToScale(RowScale2("IpAddress").ToString, ItemList)
                             ItemList.Clear()
                             If ItemCount > 0 Then
                                 ' Queue rows are marked done only after a send that returned
@@ -786,7 +786,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                         resJS = dllutil.extractFromDB(ConStr, ScaleStr)
                         ItemCount = scaledllCount
                         SendPO = dllutil.SendPlus(RowScale2("IpAddress").ToString, resJS, -1)
-                        If SendPO.ToString = "0x06" Then
+                        If SendPO = "0x06" Then
                             SendPO = "OK"
                         End If
                         If ItemCount > 0 Then
@@ -797,7 +797,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                                 Dim CmdScaleR As New Data.SqlClient.SqlCommand("BEGIN UPDATE UnSendItem SET [Off] = 1 WHERE ([Off] = 0) AND (Model = 3) AND (ScaleID = @ScaleID) UPDATE DalbebexScale SET SendResult = @SendResult, SendPopUp = 1 WHERE (IpAddress = @IpAddress) INSERT INTO DalbebexLog (LogDesc, ScaleID, Type) VALUES (@LogDesc, @ScaleID, 1) END", ConScale)
                                 CmdScaleR.CommandType = CommandType.Text
                                 CmdScaleR.Parameters.AddWithValue("@ScaleID", RowScale2("ID"))
-                                CmdScaleR.Parameters.AddWithValue("@SendResult", SendPO.ToString)
+                                CmdScaleR.Parameters.AddWithValue("@SendResult", SendPO)
                                 CmdScaleR.Parameters.AddWithValue("@IpAddress", RowScale2("IpAddress").ToString)
                                 CmdScaleR.Parameters.AddWithValue("@LogDesc", ". تعداد " & ItemCount & " کالا به ترازوی " & RowScale2("MasterAddress").ToString & " ارسال شد")
                                 ConScale.Open()
@@ -805,7 +805,7 @@ ByVal e As System.Timers.ElapsedEventArgs)
                             Else
                                 Dim CmdScaleR As New Data.SqlClient.SqlCommand("BEGIN UPDATE DalbebexScale SET SendResult = @SendResult, SendPopUp = 1 WHERE (IpAddress = @IpAddress) INSERT INTO DalbebexLog (LogDesc, ScaleID, Type) VALUES (@LogDesc, @ScaleID, 1) END", ConScale)
                                 CmdScaleR.CommandType = CommandType.Text
-                                CmdScaleR.Parameters.AddWithValue("@SendResult", SendPO.ToString)
+                                CmdScaleR.Parameters.AddWithValue("@SendResult", SendPO)
                                 CmdScaleR.Parameters.AddWithValue("@IpAddress", RowScale2("IpAddress").ToString)
                                 CmdScaleR.Parameters.AddWithValue("@LogDesc", ". تعداد " & ItemCount & " خطا: کالا به ترازوی " & RowScale2("MasterAddress").ToString & " ارسال نشد")
                                 CmdScaleR.Parameters.AddWithValue("@ScaleID", RowScale2("ID"))

@@ -87,7 +87,7 @@ Partial Public Class LanmeVan
                             ' Only the first transaction in "txns" is handled. An empty "dts"
                             ' array gives lim = -1, so the loop is skipped and nothing is
                             ' inserted, but the file is still deleted.
-                            Dim lim As Integer = MatnFaktorObj("txns")(0)("dts").Count.ToString - 1
+                            Dim lim As Integer = MatnFaktorObj("txns")(0)("dts").Count - 1
                             i = 0
                             While i <= lim
                                 ' A "wtunit" of 12289 keeps "wgtqty" as it is. Any other unit

@@ -422,10 +422,10 @@ ByVal pathLogs As String) As Integer
                 ' Price is the price text left-padded with zeros to 8 characters. For example,
                 ' 1250 gives "00001250". Text longer than 8 makes the Mid length negative, and Mid
                 ' then throws.
-                Price = Mid("00000000", 1, 8 - Len(Convert.ToString(dr("Price").ToString()))) & Convert.ToString(dr("Price").ToString())
+                Price = Mid("00000000", 1, 8 - Len(dr("Price").ToString())) & dr("Price").ToString()
 
-                ExpireStr = Mid("000000", 1, 6 - Len(Convert.ToString(dr("ExpireDate").ToString()))) & Convert.ToString(dr("ExpireDate").ToString())
-                TareStr = Mid("00000", 1, 5 - Len(Convert.ToString(dr("TARE").ToString()))) & Convert.ToString(dr("TARE").ToString())
+                ExpireStr = Mid("000000", 1, 6 - Len(dr("ExpireDate").ToString())) & dr("ExpireDate").ToString()
+                TareStr = Mid("00000", 1, 5 - Len(dr("TARE").ToString())) & dr("TARE").ToString()
 
                 ' The fields are: a code of 6 characters, a direct key of 3, the last 7 price
                 ' digits, and a name of 40 characters split into two 20-character halves
@@ -434,7 +434,7 @@ ByVal pathLogs As String) As Integer
                 ' The 13-character barcode follows, and the first price digit sits near the end.
                 ' For example, "00001250" puts "0001250" in the price field and "0" in the late
                 ' field.
-                ItemStr = "AGM" & Mid("000000", 1, 6 - Len(Convert.ToString(dr("Code").ToString()))) & Convert.ToString(dr("Code").ToString()) & Mid("000", 1, 3 - Len(Convert.ToString(dr("DirectKey").ToString()))) & Convert.ToString(dr("DirectKey").ToString) & Mid(Price, 2) & WriteInput(Mid(Convert.ToString(dr("Name")) & Space(TIMEOUT), 1, TIMEOUT) & Mid(Mid(Convert.ToString(dr("Name")), TIMEOUT + 1, TIMEOUT) & Space(TIMEOUT), 1, TIMEOUT)) & Tp & Mid("000", 1, 4 - Len(Convert.ToString(dr("Section").ToString()))) & Convert.ToString(dr("Section").ToString()) & "000" & Tp & "000000000" & ExpireStr & "000000" & TareStr & Mid("0000000000000", 1, 13 - Len(Convert.ToString(dr("BarCode").ToString()))) & Convert.ToString(dr("BarCode")) & "000000" & Mid(Price, 1, 1) & "00000000000000"
+                ItemStr = "AGM" & Mid("000000", 1, 6 - Len(dr("Code").ToString())) & dr("Code").ToString() & Mid("000", 1, 3 - Len(dr("DirectKey").ToString())) & dr("DirectKey").ToString & Mid(Price, 2) & WriteInput(Mid(Convert.ToString(dr("Name")) & Space(TIMEOUT), 1, TIMEOUT) & Mid(Mid(Convert.ToString(dr("Name")), TIMEOUT + 1, TIMEOUT) & Space(TIMEOUT), 1, TIMEOUT)) & Tp & Mid("000", 1, 4 - Len(dr("Section").ToString())) & dr("Section").ToString() & "000" & Tp & "000000000" & ExpireStr & "000000" & TareStr & Mid("0000000000000", 1, 13 - Len(dr("BarCode").ToString())) & Convert.ToString(dr("BarCode")) & "000000" & Mid(Price, 1, 1) & "00000000000000"
                 oRegister = New DalbebexRegister(ItemStr, 0)
                 names.Add(oRegister)
 

@@ -74,10 +74,10 @@ namespace SolnoVio
             byte field = 0;
             arrayList.Add(field);
             // ADDR is written with the INGREFONT font number, not a font of its own.
-            AddToArrayWithSingleElement(ref arrayList, enCodingToByteArray(pluItem.ADDR, TYPE_TEXT, (int)pluItem.INGREFONT));
-            AddToArrayWithSingleElement(ref arrayList, enCodingToByteArray(pluItem.PLUNAME, TYPE_TEXT, (int)pluItem.PLUFONT));
-            AddToArrayWithSingleElement(ref arrayList, enCodingToByteArray(pluItem.INGRE, TYPE_LONGTEXT, (int)pluItem.INGREFONT));
-            AddToArrayWithSingleElement(ref arrayList, enCodingToByteArray(pluItem.DSC, TYPE_LONGTEXT, (int)pluItem.DSCFONT));
+            AddToArrayWithSingleElement(ref arrayList, enCodingToByteArray(pluItem.ADDR, TYPE_TEXT, pluItem.INGREFONT));
+            AddToArrayWithSingleElement(ref arrayList, enCodingToByteArray(pluItem.PLUNAME, TYPE_TEXT, pluItem.PLUFONT));
+            AddToArrayWithSingleElement(ref arrayList, enCodingToByteArray(pluItem.INGRE, TYPE_LONGTEXT, pluItem.INGREFONT));
+            AddToArrayWithSingleElement(ref arrayList, enCodingToByteArray(pluItem.DSC, TYPE_LONGTEXT, pluItem.DSCFONT));
             AddToArrayWithSingleElement(ref arrayList, enCodingToByteArray(pluItem.CONTENT, TYPE_LONGTEXT2));
             // The record closes with the bytes 1, 0, 0.
             field = 1;
@@ -289,7 +289,7 @@ namespace SolnoVio
         {
             for (int index = 0; index < bytes.Length; index++)
             {
-                arrayList.Add((byte)bytes[index]);
+                arrayList.Add(bytes[index]);
             }
         }
     }
