@@ -176,8 +176,8 @@ ByVal e As System.Timers.ElapsedEventArgs)
                             rgs = GetRegisters()
                             ' RegistersSend returns a pointer to an ANSI text reply, which is read
                             ' with PtrToStringAnsi.
-                            Dim ptr2 As IntPtr = RegistersSend(scales, scales.Length, rgs, rgs.Length, 0, 0)
-                            CheckArg = Marshal.PtrToStringAnsi(ptr2)
+                            Dim ItemReply As IntPtr = RegistersSend(scales, scales.Length, rgs, rgs.Length, 0, 0)
+                            CheckArg = Marshal.PtrToStringAnsi(ItemReply)
                             '----------------------------------------------------------Send PO ----------------------------------------------------------------------
                             '-----------------------------------------------------------------------------------------------------------------------
                             ItemStr = "SELECT TOP 100 PERCENT PluDesc AS Code, Txt01, Txt02, Txt03, Txt04, Txt05, Txt06, Txt07, Txt08, Txt09, Txt10 FROM (SELECT * FROM DalbebexItem WHERE (PluDesc > 0) AND (NewArrival = 1)) AS Query WHERE (Txt01 <> N'') OR (Txt02 <> N'') OR (Txt03 <> N'') OR (Txt04 <> N'') OR (Txt05 <> N'') OR (Txt06 <> N'') OR (Txt07 <> N'') OR (Txt08 <> N'') OR (Txt09 <> N'') OR (Txt10 <> N'')"
@@ -189,12 +189,12 @@ ByVal e As System.Timers.ElapsedEventArgs)
 
                             Dim rgs2(ds.Tables("Items").Rows.Count * 3 - 1) As DalbebexRegister
 
-                            rgs2 = GetRegister2()
-                            Dim ptr22 As IntPtr = RegistersSend(scales, scales.Length, rgs2, rgs2.Length, 0, 0)
+                            rgs2 = GetTextRegisters()
+                            Dim TextReply As IntPtr = RegistersSend(scales, scales.Length, rgs2, rgs2.Length, 0, 0)
                             ' After an OK item send, the text send's reply decides the logged
                             ' result and whether SendOK counts this scale; a failed item send keeps
                             ' its own reply.
-                            If CheckArg = "OK" Then CheckArg = Marshal.PtrToStringAnsi(ptr22)
+                            If CheckArg = "OK" Then CheckArg = Marshal.PtrToStringAnsi(TextReply)
                             If ItemCount > 0 Then
                                 ' Mid keeps at most 100 characters, so only a reply of exactly
                                 ' "OK" counts as success. The same cut text goes to SendResult,
@@ -616,8 +616,8 @@ ByVal e As System.Timers.ElapsedEventArgs)
                         Dim CheckArg As String = String.Empty
                         scales = GetScales(ds.Tables("Scales"))
                         rgs = GetRegisters()
-                        Dim ptr23 As IntPtr = RegistersSend(scales, scales.Length, rgs, rgs.Length, 0, 0)
-                        CheckArg = Marshal.PtrToStringAnsi(ptr23)
+                        Dim ItemReply As IntPtr = RegistersSend(scales, scales.Length, rgs, rgs.Length, 0, 0)
+                        CheckArg = Marshal.PtrToStringAnsi(ItemReply)
                         '----------------------------------------------------------Send PO ----------------------------------------------------------------------
                         '-----------------------------------------------------------------------------------------------------------------------
                         ItemStr = "SELECT TOP 100 PERCENT PluDesc AS Code, Txt01, Txt02, Txt03, Txt04, Txt05, Txt06, Txt07, Txt08, Txt09, Txt10 FROM (SELECT * FROM DalbebexItem WHERE (PluDesc > 0) AND (NewArrival = 1)) AS Query WHERE (Txt01 <> N'') OR (Txt02 <> N'') OR (Txt03 <> N'') OR (Txt04 <> N'') OR (Txt05 <> N'') OR (Txt06 <> N'') OR (Txt07 <> N'') OR (Txt08 <> N'') OR (Txt09 <> N'') OR (Txt10 <> N'')"
@@ -626,9 +626,9 @@ ByVal e As System.Timers.ElapsedEventArgs)
                         DaItems2.Fill(ds, "Items")
 
                         Dim rgs2(ds.Tables("Items").Rows.Count * 3 - 1) As DalbebexRegister
-                        rgs2 = GetRegister2()
-                        Dim ptr231 As IntPtr = RegistersSend(scales, scales.Length, rgs2, rgs2.Length, 0, 0)
-                        If CheckArg = "OK" Then CheckArg = Marshal.PtrToStringAnsi(ptr231)
+                        rgs2 = GetTextRegisters()
+                        Dim TextReply As IntPtr = RegistersSend(scales, scales.Length, rgs2, rgs2.Length, 0, 0)
+                        If CheckArg = "OK" Then CheckArg = Marshal.PtrToStringAnsi(TextReply)
                         If ItemCount > 0 Then
                             If Mid(CheckArg, 1, 100) = "OK" Then
                                 ' One batch marks the queue rows done, stores the result and

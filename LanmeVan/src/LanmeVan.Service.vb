@@ -163,8 +163,8 @@ Partial Public Class LanmeVan
                         Try
                             ' Failures here are ignored so that a missing file does not end the
                             ' pass for the remaining scales.
-                            My.Computer.FileSystem.DeleteFile(myAssemblyPath + CaschStr, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.DoNothing)
-                            CaschStr = ""
+                            My.Computer.FileSystem.DeleteFile(myAssemblyPath + CacheFile, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.DoNothing)
+                            CacheFile = ""
                         Catch ex As Exception
 
                         End Try

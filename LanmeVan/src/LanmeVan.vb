@@ -43,7 +43,7 @@ ByVal pathLogs As String) As Integer
     Private ATimer As New System.Timers.Timer
     Private ATimer2 As New System.Timers.Timer
     Private ATimer3 As New System.Timers.Timer
-    Private CaschStr As String = String.Empty
+    Private CacheFile As String = String.Empty
     Public dllutil As New scaledll
     ''' <summary>
     ''' Besides any timing use, this value is the width of each name half in item records.
@@ -451,7 +451,7 @@ ByVal pathLogs As String) As Integer
     ''' to Txt08 and AT3 Txt09 and Txt10, each after the 6-character code. Every text is padded
     ''' with spaces to its column width, 20 or 36 for Txt08.
     ''' </summary>
-    Private Function GetRegister2() As DalbebexRegister()
+    Private Function GetTextRegisters() As DalbebexRegister()
         Dim names As New ArrayList
         Dim Code As String = String.Empty
         Dim Texts(9) As String

@@ -217,8 +217,8 @@ namespace SolnoVio
                         }
                         for (int index = 0; index < input.Length; index = index + 2)
                         {
-                            string disposedInput = input.Substring(index, 2);
-                            btArrayNumber[index / 2 + 1] = (byte)(((int.Parse(disposedInput)) / 10 * 16) + ((int.Parse(disposedInput)) % 10));
+                            string digitPair = input.Substring(index, 2);
+                            btArrayNumber[index / 2 + 1] = (byte)(((int.Parse(digitPair)) / 10 * 16) + ((int.Parse(digitPair)) % 10));
                         }
                         return btArrayNumber;
                     case TYPE_WORD:

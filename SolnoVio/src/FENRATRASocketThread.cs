@@ -47,7 +47,7 @@ namespace SolnoVio
             bool connectResult = false;
 
             IPAddress hostIP = IPAddress.Parse(scaleip);
-            IPEndPoint hepin = new IPEndPoint(hostIP, scaleport);
+            IPEndPoint hostEndPoint = new IPEndPoint(hostIP, scaleport);
 
             System.Net.Sockets.Socket clientsocket = new System.Net.Sockets.Socket(hostIP.AddressFamily, SocketType.Stream, ProtocolType.Tcp);
             // It tries to connect up to three times, with a 3-second pause after each failure, so
@@ -56,7 +56,7 @@ namespace SolnoVio
             {
                 try
                 {
-                    clientsocket.Connect(hepin);
+                    clientsocket.Connect(hostEndPoint);
                     connectResult = true;
                     break;
                 }

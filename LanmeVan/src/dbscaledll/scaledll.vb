@@ -169,7 +169,7 @@ Public Class scaledll
             input = res & "r txn -f " & datafile & " -n " & transno.ToString
         End If
 
-        Dim ris = RunCmd2(driverexe, generateBatchFile(input))
+        Dim ris = RunCmd(driverexe, generateBatchFile(input))
 
         If ris.Contains("error") AndAlso ris.Contains("20") Then
             Dim offset As Integer = ris.LastIndexOf("20")
@@ -199,7 +199,7 @@ Public Class scaledll
         End If
 
 
-        Dim ris = RunCmd2(driverexe, generateBatchFile(input))
+        Dim ris = RunCmd(driverexe, generateBatchFile(input))
 
         If ris.Contains("error") AndAlso ris.Contains("20") Then
             Dim offset As Integer = ris.LastIndexOf("20")
@@ -226,7 +226,7 @@ Public Class scaledll
 
         End If
 
-        RunCmd2(driverexe, generateBatchFile(input))
+        RunCmd(driverexe, generateBatchFile(input))
 
         Return File.ReadAllText(myAssemblyPath & filename, coding)
 
@@ -282,7 +282,7 @@ Public Class scaledll
 #End Region
 
 
-    Private Function RunCmd2(cmdExe As String, cmdStr As String) As String
+    Private Function RunCmd(cmdExe As String, cmdStr As String) As String
         Try
             Using myProcess As New Process()
                 myProcess.StartInfo.FileName = "cmd.exe"
