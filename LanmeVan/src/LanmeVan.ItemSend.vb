@@ -1,4 +1,3 @@
-#Disable Warning
 Imports System.Data.SqlClient
 Imports System.Management
 Imports System.Runtime.InteropServices

@@ -9,8 +9,8 @@ namespace SolnoVio
         }
 
         /// <summary>
-        /// Copies every field, with STATUS assigned twice. The strings are shared references, which
-        /// is harmless because strings are immutable.
+        /// Copies every field. The strings are shared references, which is harmless because strings
+        /// are immutable.
         /// </summary>
         public PluItem(PluItem pluItem)
         {
@@ -30,7 +30,6 @@ namespace SolnoVio
             BCDFMT = pluItem.BCDFMT;
             BCDTYP = pluItem.BCDTYP;
             TARE = pluItem.TARE;
-            STATUS = pluItem.STATUS;
             QTY = pluItem.QTY ;
             VDAY = pluItem.VDAY ;
             SDAY = pluItem.SDAY ;

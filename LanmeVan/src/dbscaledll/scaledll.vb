@@ -259,14 +259,12 @@ Public Class scaledll
         Dim filename As String = getFileName()
         Dim fs1 As New FileStream(myAssemblyPath & filename, FileMode.Create, FileAccess.Write)
 
-        Dim sw As New StreamWriter(fs1, coding)
         Try
             fs1.Write(bytes, 0, bytes.Length)
         Catch ex As Exception
 
         End Try
 
-        sw.Close()
         fs1.Close()
 
         Return filename
