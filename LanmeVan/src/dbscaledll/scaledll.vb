@@ -18,7 +18,7 @@ Public Class scaledll
         Public Property pludatalist As IList(Of pludata)
     End Class
     ''' <summary>
-    ''' Represents plu data from db ,base date for creating table file c++
+    ''' Represents PLU data from the database, the base data for the C++ program's table file
     ''' </summary>
     Public Class pludata
         Public Property id As Integer
@@ -52,7 +52,7 @@ Public Class scaledll
 
 
     ''' <summary>
-    ''' Map columnt query in C++ scale program colnns
+    ''' Maps the query's columns to the C++ scale program's columns
     ''' </summary>
     Dim columnmap As Hashtable = New Hashtable From {
         {"PLUNO", "id"}, ''integer
@@ -87,7 +87,7 @@ Public Class scaledll
     ''' Create db read Query on base data and return plulist based on pludata class
     ''' </summary>
     ''' <param name="connstring">db connection string</param>
-    ''' <param name="Query">db query in which retrieve data Must have PLUNO column ad first column return</param>
+    ''' <param name="Query">db query in which retrieve data Must have PLUNO as its first column</param>
     Public Function extractFromDB(connstring As String, Query As String) As String
         Dim tempQuery = "Select * from (" & Query & ") Query"
 
@@ -183,7 +183,7 @@ Public Class scaledll
 
 
     ''' <summary>
-    ''' Create a batch file that ask c++ programn to send giver PLU or sisplay message
+    ''' Creates a batch file that asks the C++ program to send the given PLUs or a display message
     ''' </summary>
     ''' <param name="ip">IP Scale</param>
     ''' <param name="datafile">Input PLU file path in working directory</param>
