@@ -40,8 +40,7 @@ namespace SolnoVio
         {
             ArrayList arrayList = new ArrayList();
             // PLUNO, GRPNO and TXNO become four bytes each as eight packed decimal digits; their
-            // int defaults of -1 turn into "-1", which fails parsing and yields a single zero
-            // byte.
+            // int defaults of -1 pad to "000000-1" and pack as 00 00 00 FF.
             AddToArrayWithSingleElement(ref arrayList, enCodingToByteArray(pluItem.PLUNO.ToString(), TYPE_RECNO));
             AddToArrayWithSingleElement(ref arrayList, enCodingToByteArray(pluItem.GRPNO, TYPE_RECNO));
             AddToArrayWithSingleElement(ref arrayList, enCodingToByteArray(pluItem.TXNO, TYPE_RECNO));

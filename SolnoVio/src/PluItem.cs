@@ -51,9 +51,9 @@ namespace SolnoVio
             CONTENT = pluItem.CONTENT ;
         }
         /// <summary>
-        /// The int defaults of -1 are invalid for the packed-decimal fields (which fail and shrink
-        /// the record) and encode as 0xFF bytes or FF FF words elsewhere, so callers need to set
-        /// every field they send.
+        /// The int defaults of -1 are invalid: they pack as 00 00 00 FF in the packed-decimal
+        /// fields and encode as 0xFF bytes or FF FF words elsewhere, so callers need to set every
+        /// field they send.
         /// </summary>
         public int PLUNO = -1;
         public string ITEMCODE = "";
