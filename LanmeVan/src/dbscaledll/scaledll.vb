@@ -171,14 +171,7 @@ Public Class scaledll
 
         Dim ris = RunCmd(driverexe, generateBatchFile(input))
 
-        If ris.Contains("error") AndAlso ris.Contains("20") Then
-            Dim offset As Integer = ris.LastIndexOf("20")
-            Dim code As Integer = 0
-            Integer.TryParse(Mid(ris, offset + 3, 3), code)
-            Return "0x" & code.ToString("X")
-        Else
-            Return "0x06"
-        End If
+        Return ReplyCode(ris)
     End Function
 
 
@@ -201,6 +194,15 @@ Public Class scaledll
 
         Dim ris = RunCmd(driverexe, generateBatchFile(input))
 
+        Return ReplyCode(ris)
+
+    End Function
+
+    ''' <summary>
+    ''' Reads the driver's output: an error gives the code in the three characters after the last
+    ''' "20", as "0x" and hex, and any other output gives "0x06".
+    ''' </summary>
+    Private Function ReplyCode(ris As String) As String
         If ris.Contains("error") AndAlso ris.Contains("20") Then
             Dim offset As Integer = ris.LastIndexOf("20")
             Dim code As Integer = 0
@@ -209,7 +211,6 @@ Public Class scaledll
         Else
             Return "0x06"
         End If
-
     End Function
 
     Public Function getSinglePlu(ip As String, Optional ByVal pluno As Integer = -1) As String
